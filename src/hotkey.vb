@@ -1,0 +1,65 @@
+Option Strict Off
+Option Explicit On
+
+Imports System
+
+Public Class hotkey
+
+    ''' <summary>
+    ''' A nonzero result means the key is down now or was pressed since the last call.
+    ''' </summary>
+    Private Declare Function GetAsyncKeyState Lib "user32" (ByVal vKey As Integer) As Integer
+
+    Public Shared Function KeyCheck_F1() As Boolean
+        Dim iVal As Integer
+        Dim intReturn As Boolean
+        iVal = 65
+        ' The Integer result becomes a Boolean here, so any nonzero value counts as pressed.
+        intReturn = GetAsyncKeyState(iVal)
+        If intReturn Then
+
+            KeyCheck_F1 = True
+        Else
+            KeyCheck_F1 = False
+        End If
+    End Function
+
+
+    Public Shared Function KeyCheck_Ctrl_A() As Boolean
+        Dim intCtrl, intStandA, iA As Integer
+        Dim intCtrlKey, intA As Boolean
+        iA = 65
+        intStandA = 97
+        intCtrl = 17
+        If GetAsyncKeyState(intCtrl) Then
+            intCtrlKey = True
+        End If
+        ' Either code counts. Or on the raw Integers is bitwise, and any nonzero result is True.
+        If GetAsyncKeyState(iA) Or GetAsyncKeyState(intStandA) Then
+            intA = True
+        End If
+        If (intCtrlKey = True And intA = True) Then
+            KeyCheck_Ctrl_A = True
+        Else
+            KeyCheck_Ctrl_A = False
+        End If
+    End Function
+    Public Shared Function KeyCheck_Ctrl_F() As Boolean
+        Dim intCtrl, intF, i As Integer
+        Dim intCtrlKey, intA As Boolean
+        i = 70
+        intF = 102
+        intCtrl = 17
+        If GetAsyncKeyState(intCtrl) Then
+            intCtrlKey = True
+        End If
+        If (GetAsyncKeyState(i) Or GetAsyncKeyState(intF)) Then
+            intA = True
+        End If
+        If (intCtrlKey And intA) Then
+            KeyCheck_Ctrl_F = True
+        Else
+            KeyCheck_Ctrl_F = False
+        End If
+    End Function
+End Class
