@@ -73,7 +73,7 @@ Public Class Dirlib
             cKey = sKey
             cKeyIn = sKeyIn
             lBlank = isBlank
-            lblRef.Text = GetValue(oappConn, sTable, cFieldName, cField & "= '" & Replace(Trim(UCase(txtCode.Text)), "'", "''") & "'")
+            lblRef.Text = sqlite.GetValue(oappConn, sTable, cFieldName, cField & "= '" & Replace(Trim(UCase(txtCode.Text)), "'", "''") & "'")
             bControl = oControl
             AddHandler oCode.Validated, AddressOf txtCodeCheck
             AddHandler oCode.DoubleClick, AddressOf txtCodeCheck2
@@ -263,7 +263,7 @@ ExitProc:
             cKey = sKey
             cKeyIn = sKeyIn
             lBlank = isBlank
-            lblRef.Text = GetValue(oappConn, sTable, cFieldName, cField & "= '" & Replace(Trim(UCase(txtCode.Text)), "'", "''") & "'")
+            lblRef.Text = sqlite.GetValue(oappConn, sTable, cFieldName, cField & "= '" & Replace(Trim(UCase(txtCode.Text)), "'", "''") & "'")
             bControl = oControl
             AddHandler oCode.Validated, AddressOf txtCodeCheck
             AddHandler oCode.DoubleClick, AddressOf txtCodeCheck2

@@ -2,7 +2,6 @@ Imports System.Data.OracleClient
 Public Class ObjORA
     Public Shared Sub txtDateChanged(ByVal oKey As System.EventArgs, ByVal oText As TextBox)
         Try
-            On Error GoTo 0
             If oText.ReadOnly Or Not oText.Enabled Then
                 Exit Sub
             End If
@@ -22,7 +21,6 @@ Public Class ObjORA
 
         Dim i, Beg, Len As Object
         Try
-            On Error GoTo 0
             If oText.ReadOnly Or Not oText.Enabled Then
                 Exit Sub
             End If
@@ -147,7 +145,6 @@ Public Class ObjORA
         Dim Beg As Byte
         Dim oTmp As String
         Try
-            On Error GoTo 0
             If oText.ReadOnly Or Not oText.Enabled Then
                 Exit Sub
             End If

@@ -63,7 +63,7 @@ Public Class saveformlistORA
         Next
 
         If lSavedOK Then
-            If Not isValidCode(toConnORA, Trim(strKeyField), _
+            If Not Oracle.isValidCode(toConnORA, Trim(strKeyField), _
                            cFieldKey, cTableDir, _
                            IIf(cAction = "New", "New", strOldCode), lUniKey) Then
                 msg.Alert(oVar("m_dup_field"), 2)
@@ -73,7 +73,7 @@ Public Class saveformlistORA
 
             With frmDir
                 If cAction = "New" Then
-                    AppendBlank(oDirDataview)
+                    Oracle.AppendBlank(oDirDataview)
                     ' The new row is appended, so it becomes the last index of the view.
                     iCurrRow = oDirDataview.Count - 1
                 End If
