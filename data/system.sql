@@ -6,7 +6,7 @@ INSERT INTO sysvar (Name, Val, Type) VALUES
  ('MsgText', 'Đồng ý,Có,Không,,,,,,,,,,Danh mục', 'C'),
  ('ImageDir', 'Images/', 'C'),
  ('cldFont', 'Tahoma', 'C'),
- ('CurrUserID', 'ADMIN', 'C'),
+ ('CurrUserID', '1', 'C'),
  ('m_not_blank', 'Không được để trống!', 'C'),
  ('m_dup_field', 'Mã đã có!', 'C'),
  ('m_dup_recid', 'Số chứng từ đã có!', 'C'),
