@@ -13,7 +13,7 @@ Public Class hotkey
     Public Shared Function KeyCheck_F1() As Boolean
         Dim iVal As Integer
         Dim intReturn As Boolean
-        iVal = 65
+        iVal = 112
         ' The Integer result becomes a Boolean here, so any nonzero value counts as pressed.
         intReturn = GetAsyncKeyState(iVal)
         If intReturn Then
