@@ -67,7 +67,7 @@ Public Class getcon
     End Function
 
 
-    Public Shared Function GetConn2(ByVal servertype As String) As SQLiteConnection
+    Public Shared Function GetConn2(ByVal servertype As String) As System.Data.SqlClient.SqlConnection
         Dim str As String
         ' Keys are suffixed with servertype, so "1" reads Server1, User1, Password1 and Database1.
         ' Values are inserted raw, so a ';' inside one splits the string.

@@ -27,7 +27,7 @@ Public Class sql
 
         For lnFld = 0 To ds.Tables("cStruct").Columns.Count - 1
             If IsField(toRow, ds.Tables("cStruct").Columns(lnFld).ColumnName) Then
-                cSQL &= IIf(lnFld = 0, "", ",") & ds.Tables("cStruct").Columns(lnFld).ColumnName
+                cSQL &= IIf(cSQL.EndsWith("("), "", ",") & ds.Tables("cStruct").Columns(lnFld).ColumnName
             End If
         Next lnFld
 
@@ -35,7 +35,7 @@ Public Class sql
 
         For lnFld = 0 To ds.Tables("cStruct").Columns.Count - 1
             If IsField(toRow, ds.Tables("cStruct").Columns(lnFld).ColumnName) Then
-                cSQL &= IIf(lnFld = 0, "", ",") & ConvertVS2SQLType(toRow(ds.Tables("cStruct").Columns(lnFld).ColumnName), ds.Tables("cStruct").Columns(lnFld).DataType.ToString())
+                cSQL &= IIf(cSQL.EndsWith("("), "", ",") & ConvertVS2SQLType(toRow(ds.Tables("cStruct").Columns(lnFld).ColumnName), ds.Tables("cStruct").Columns(lnFld).DataType.ToString())
             End If
         Next lnFld
 
@@ -175,7 +175,7 @@ Public Class sql
 
         For lnFld = 0 To ds.Tables("cStruct").Columns.Count - 1
             If IsField(toRow, ds.Tables("cStruct").Columns(lnFld).ColumnName) Then
-                cSQL &= IIf(lnFld = 0, "", ",") & ds.Tables("cStruct").Columns(lnFld).ColumnName
+                cSQL &= IIf(cSQL.EndsWith(" SET "), "", ",") & ds.Tables("cStruct").Columns(lnFld).ColumnName
                 cSQL &= "=" & ConvertVS2SQLType(toRow(ds.Tables("cStruct").Columns(lnFld).ColumnName), ds.Tables("cStruct").Columns(lnFld).DataType.ToString())
             End If
         Next lnFld
