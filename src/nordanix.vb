@@ -214,7 +214,7 @@ Public Class RecID
 			st = "0" & st
 		Next
 		st = CType(oOptions("m_WrkStation"), String) + st + cVoucherCode.Trim.ToUpper
-		sqlite.SQLExecute(appConn, "UPDATE dmstt SET RecNumber = " & (nNumb + 1) & "")
+		sqlite.SQLExecute(appConn, "UPDATE dmstt SET RecNumber = " & nNumb & "")
 		Return st
 	End Function
 End Class
@@ -227,7 +227,7 @@ Public Class RecIDORA
 			st = "0" & st
 		Next
 		st = st + cVoucherCode.Trim.ToUpper
-		nordanix.Oracle.ORAExecute(toConn, "UPDATE tblOrder SET RecNumber = " & (nNumb + 1) & "")
+		nordanix.Oracle.ORAExecute(toConn, "UPDATE tblOrder SET RecNumber = " & nNumb & "")
 		Return st
 	End Function
 End Class

@@ -138,8 +138,8 @@ Public Class SettingsTests
             Dim nLast As Double = CDbl(sqlite.GetValue(oApp, "dmstt", "RecNumber", "1=1"))
             Dim cFirst As String = RecID.GetRecID(oSys, oApp, oOptions, " pn ")
             Assert.Equal("01" & (nLast + 1).ToString("000000000") & "PN", cFirst)
-            Assert.True(CDbl(sqlite.GetValue(oApp, "dmstt", "RecNumber", "1=1")) > nLast)
-            Assert.True(String.CompareOrdinal(RecID.GetRecID(oSys, oApp, oOptions, "PN"), cFirst) > 0)
+            Assert.Equal(nLast + 1, CDbl(sqlite.GetValue(oApp, "dmstt", "RecNumber", "1=1")))
+            Assert.Equal("01" & (nLast + 2).ToString("000000000") & "PN", RecID.GetRecID(oSys, oApp, oOptions, "PN"))
         End Using
     End Sub
 End Class
