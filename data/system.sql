@@ -20,11 +20,12 @@ INSERT INTO sysvar (Name, Val, Type) VALUES
  ('Service', 'oracle.s3db', 'C'),
  ('User', 'system', 'C'),
  ('Password', 'system', 'C');
+-- The number patterns hold no comma: Export splits Formats, where they are put, on commas.
 CREATE TABLE options (Name TEXT PRIMARY KEY, Val TEXT, Type TEXT);
 INSERT INTO options (Name, Val, Type) VALUES
- ('m_ip_gia', '###,###,##0.00', 'C'),
- ('m_ip_tien', '###,###,###,##0', 'C'),
- ('m_ip_sl', '###,##0.000', 'C'),
+ ('m_ip_gia', '#########0.00', 'C'),
+ ('m_ip_tien', '###########0', 'C'),
+ ('m_ip_sl', '########0.000', 'C'),
  ('m_WrkStation', '01', 'C');
 CREATE TABLE tblLookup (Code TEXT PRIMARY KEY, nfielddf INTEGER, noprdf INTEGER, cField TEXT, cTable TEXT,
  cOrder TEXT, cKey TEXT, Fields TEXT, Headers TEXT, Formats TEXT, Widths TEXT, Title TEXT);
