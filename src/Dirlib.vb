@@ -14,7 +14,7 @@ Public Class Dirlib
             If sender.ReadOnly Or Not sender.Enabled Then Exit Sub
             '-------------------------------------------------------------------------------------------------------
             e.Handled = True
-            If InStr(cFormat, e.KeyChar) > 0 And sender.MaxLength = 1 And e.KeyChar <> " " Then
+            If InStr(cFormat, e.KeyChar) > 0 And sender.MaxLength = 1 And InStr(" ,", e.KeyChar) = 0 Then
                 sender.Text = e.KeyChar
                 Exit Sub
             End If
@@ -22,7 +22,7 @@ Public Class Dirlib
             If e.KeyChar = " " Then
                 Dim nCount As Integer = 1
                 While Trim(GetWordNum(cFormat, nCount, ",")) <> Trim(sender.Text)
-                    If nCount > GetWordCount(cFormat, ",") Then
+                    If nCount >= GetWordCount(cFormat, ",") Then
                         Exit While
                     End If
                     nCount = nCount + 1

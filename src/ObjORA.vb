@@ -205,7 +205,7 @@ Public Class ObjORA
             Exit Sub
         End If
         nKey = oKey.KeyCode
-        If Not ((nKey >= 48 And nKey <= 57) Or (nKey >= 96 And nKey <= 105) Or (nKey >= 65 And nKey <= 90) Or (nKey >= 96 And nKey <= 105)) Then
+        If ((nKey >= 48 And nKey <= 57) Or (nKey >= 96 And nKey <= 105) Or (nKey >= 65 And nKey <= 90) Or (nKey >= 96 And nKey <= 105)) Then
             Dim oDs As DataSet, cIdFound As Object, cSql As String, cSqlText As Object
             'Carrega valor para coluna "IDENTIFICADOR"
             cSqlText = "SELECT TOP 1 " & cId & " AS cId FROM " & cTable & " WHERE " & cKey & " ORDER BY " & cOrder

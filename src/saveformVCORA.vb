@@ -245,11 +245,11 @@ Public Class searchkey
 
         nRow = 0
 
-        Do While nRow < oDT.Rows.Count
+        Do While nRow < dvSearch.Count
             ' Compares only as many leading characters as were typed, ignoring case, and takes the
             ' first row at or after the typed text: "BR" matches "BROWN", or "CA" if nothing
             ' starts with BR.
-            If Microsoft.VisualBasic.Left(oDT.Rows(nRow).Item(cFieldSearchName), Trim(cSearchedString).Length).ToUpper >= Trim(cSearchedString).ToUpper Then
+            If Microsoft.VisualBasic.Left(dvSearch(nRow).Item(cFieldSearchName), Trim(cSearchedString).Length).ToUpper >= Trim(cSearchedString).ToUpper Then
                 Return nRow
             End If
             nRow = nRow + 1
@@ -356,8 +356,8 @@ Public Class searchkeyORA
 
         nRow = 0
 
-        Do While nRow < oDT.Rows.Count
-            If Microsoft.VisualBasic.Left(oDT.Rows(nRow).Item(cFieldSearchName), Trim(cSearchedString).Length).ToUpper >= Trim(cSearchedString).ToUpper Then
+        Do While nRow < dvSearch.Count
+            If Microsoft.VisualBasic.Left(dvSearch(nRow).Item(cFieldSearchName), Trim(cSearchedString).Length).ToUpper >= Trim(cSearchedString).ToUpper Then
                 Return nRow
             End If
             nRow = nRow + 1
