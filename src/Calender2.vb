@@ -137,8 +137,8 @@ Public Class Calender2
     End Sub
     Private Shared Sub butClick(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Joins the clicked day with the label's "month - year" text at index 53 and parses the
-        ' result as a date.
-        Calender.dValue = CDate(sender.Text + "-" + Calender.frmCald.Controls(53).Text)
+        ' result as day-month - year, whatever the culture.
+        Calender.dValue = Date.ParseExact(sender.Text + "-" + Calender.frmCald.Controls(53).Text, "d-M - yyyy", Nothing)
         Calender.frmCald.Close()
     End Sub
     Private Shared Sub dClick(ByVal sender As Object, ByVal e As System.EventArgs)

@@ -99,7 +99,7 @@ ExitProc:
             dsexiste = Nothing
         End Function
         Public Shared Sub SetDatetime(ByVal cn As SQLiteConnection, ByVal oDataRowView As DataRowView, ByVal cAction As String)
-            Dim nUserId As Integer
+            Dim nUserId As String
             Dim ds As New DataSet
             Dim cQuery As String
             cQuery = "SELECT GETDATE() AS dts"
@@ -289,7 +289,7 @@ ExitProc:
             dsexiste = Nothing
         End Function
         Public Shared Sub SetDatetime(ByVal cn As SQLiteConnection, ByVal oDataRowView As DataRowView, ByVal cAction As String)
-            Dim nUserId As Integer
+            Dim nUserId As String
             Dim ds As New DataSet
             Dim cQuery As String
             cQuery = "SELECT GETDATE() AS dts"
@@ -475,8 +475,7 @@ ExitProc:
                             End Try
                             AddHandler ofrm.KeyPress, AddressOf txtKeyPressEnter
                         End If
-                    End If
-                    If Mid(ofrm.Tag, 2, 1) = "C" Then
+                    ElseIf Mid(ofrm.Tag, 2, 1) = "C" Then
                         If InStr(LCase(ofrm.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             Dim txtTxt As TextBox
                             txtTxt = ofrm
@@ -513,8 +512,7 @@ ExitProc:
                             End Try
                             AddHandler ofrm.KeyPress, AddressOf txtKeyPressEnter
                         End If
-                    End If
-                    If Mid(ofrm.Tag, 2, 1) = "D" Then
+                    ElseIf Mid(ofrm.Tag, 2, 1) = "D" Then
                         If InStr(LCase(ofrm.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             Dim txtDate As txtDate
                             txtDate = ofrm
@@ -551,8 +549,7 @@ ExitProc:
                             End Try
                             AddHandler ofrm.KeyPress, AddressOf txtKeyPressEnter
                         End If
-                    End If
-                    If Mid(ofrm.Tag, 2, 1) = "N" Then
+                    ElseIf Mid(ofrm.Tag, 2, 1) = "N" Then
                         If InStr(LCase(ofrm.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             Dim txtNumber As txtNumeric
                             txtNumber = ofrm

@@ -37,10 +37,10 @@ Public Class txtDate
     Public Sub txtDateValidated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Validated
         If (sender.ReadOnly Or Not sender.Enabled) Then Exit Sub
         ' The blank text counts as valid. Any other text that IsDate rejects beeps and asks for
-        ' focus back.
+        ' focus back once the focus move under way is done.
         If Not IsDate(sender.text) And Not sender.Text = fox.GetEmptyDate() Then
             Beep()
-            Focus()
+            BeginInvoke(New MethodInvoker(AddressOf Focus))
         End If
     End Sub
 

@@ -35,10 +35,10 @@ Public Class txtDate2
     Public Sub txtDateValidated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Validated
         If (sender.ReadOnly Or Not sender.Enabled) Then Exit Sub
         ' The blank text is allowed. Other text that IsDate rejects beeps and asks focus back for
-        ' the hosted box.
+        ' the hosted box once the focus move under way is done.
         If Not IsDate(sender.text) And Not sender.Text = fox.GetEmptyDate() Then
             Beep()
-            TextBox.Focus()
+            TextBox.BeginInvoke(New MethodInvoker(AddressOf TextBox.Focus))
         End If
     End Sub
 

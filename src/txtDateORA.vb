@@ -36,10 +36,10 @@ Public Class txtDateORA
     Public Sub txtDateValidated(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Validated
         If (sender.ReadOnly Or Not sender.Enabled) Then Exit Sub
         ' The blank text is compared against foxORA's version, so it passes. Other text that
-        ' IsDate rejects beeps.
+        ' IsDate rejects beeps and takes the focus back once the focus move under way is done.
         If Not IsDate(sender.text) And Not sender.Text = foxORA.GetEmptyDate() Then
             Beep()
-            Focus()
+            BeginInvoke(New MethodInvoker(AddressOf Focus))
         End If
     End Sub
 

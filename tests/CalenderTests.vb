@@ -1,0 +1,100 @@
+Public Class CalenderTests
+    Inherits WithSettings
+
+    ' Clicks the calendar picture on the form; the action works the calendar dialog it opens.
+    Private Shared Sub OpenCalendar(ByVal f As Form, ByVal oAction As Action(Of Form))
+        TestSetup.OnNextForm(oAction)
+        Dim pic = f.Controls.OfType(Of PictureBox).First()
+        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pic, {EventArgs.Empty})
+    End Sub
+
+    ' Day and step buttons share texts ("3" to "6"); the step buttons come last.
+    Private Shared Function Press(ByVal c As Form, ByVal cText As String) As String
+        c.Controls.OfType(Of Button).Last(Function(b) b.Text = cText And b.Enabled).PerformClick()
+        Return If(c.IsDisposed, "", c.Controls(53).Text)
+    End Function
+
+    <Fact>
+    Public Sub PickedDayGoesIntoTheBox()
+        Using f As New Form, t As New txtDate
+            f.Controls.Add(t) : f.Show()
+            t.AddCalenderControl()
+            t.Value = #3/10/2024#
+            OpenCalendar(f, Sub(c) Press(c, "15"))
+            Assert.Equal(#3/15/2024#, t.Value)
+        End Using
+        ' txtDate2 on a tool strip, through Calender2; the empty mask opens on today.
+        Using f As New Form, ts As New ToolStrip, t As New txtDate2
+            ts.Items.Add(t) : f.Controls.Add(ts) : f.Show()
+            t.AddCalenderControl()
+            OpenCalendar(f, Sub(c) Press(c, "1"))
+            Assert.Equal(DateSerial(Today.Year, Today.Month, 1), t.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StepButtonsMoveAndEscapeKeepsOldDate()
+        Using f As New Form, t As New txtDate
+            f.Controls.Add(t) : f.Show()
+            t.AddCalenderControl()
+            t.Value = #1/31/2024#
+            Dim cSteps As String = ""
+            OpenCalendar(f, Sub(c)
+                                For Each k In {"4", "6", "3", "5"}
+                                    cSteps &= Press(c, k) & ";"
+                                Next
+                                DialogSteps.Xdo(c, "key Escape")
+                                ' Should Escape not arrive, the dialog is closed (with the stepped date) rather than left hanging.
+                                Dim tm As New Timer With {.Interval = 3000, .Enabled = True}
+                                AddHandler tm.Tick, Sub()
+                                                        tm.Stop()
+                                                        c.Close()
+                                                    End Sub
+                            End Sub)
+            Assert.Equal("2 - 2024;2 - 2025;1 - 2025;1 - 2024;", cSteps)
+            Assert.Equal(#1/31/2024#, t.Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MaskValueAndImpossibleDate()
+        Using f As New Form, t As New txtDate, t2 As New TextBox With {.Top = 50}
+            f.Controls.AddRange({t, t2})
+            Assert.Equal(fox.GetEmptyDate(), t.Text)
+            t.Value = #2/20/2024#
+            Assert.Equal(#2/20/2024#, t.Value)
+            t.Value = Nothing
+            Assert.Equal(fox.GetEmptyDate(), t.Text)
+            ' Month 31 or day 31 of February: no culture takes it; clicking away leaves the focus in the box.
+            Dim pt As Drawing.Point, bFocused As Boolean
+            DialogSteps.RunModal(f, Sub() t.Focus(),
+                                 Sub() t.Text = "02/31/2024",
+                                 Sub() pt = t2.PointToScreen(New Drawing.Point(5, 5)),
+                                 Sub() DialogSteps.Xdo(f, "mousemove " & pt.X & " " & pt.Y & " click 1"),
+                                 Sub() bFocused = t.Focused)
+            Assert.True(bFocused)
+            Assert.Equal(Nothing, t.Value)
+        End Using
+    End Sub
+End Class
+
+' Runs steps one per timer tick while a form is shown modally (so keys and focus behave as for a
+' user), then closes it; Xdo sends a real key or click to the form's window under Xvfb.
+Friend Module DialogSteps
+    Sub RunModal(ByVal f As Form, ByVal ParamArray steps() As Action)
+        Dim q As New Queue(Of Action)(steps)
+        q.Enqueue(AddressOf f.Close)
+        Dim tm As New Timer With {.Interval = 200}
+        AddHandler tm.Tick, Sub()
+                                tm.Stop()
+                                q.Dequeue()()
+                                If q.Count > 0 Then tm.Start()
+                            End Sub
+        tm.Start()
+        f.ShowDialog()
+    End Sub
+
+    Sub Xdo(ByVal f As Form, ByVal cArgs As String)
+        Diagnostics.Process.Start("xdotool", "windowfocus " & f.Handle.ToString() & " " & cArgs).WaitForExit()
+    End Sub
+End Module
