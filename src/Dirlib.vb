@@ -99,7 +99,7 @@ ExitProc:
             dsexiste = Nothing
         End Function
         Public Shared Sub SetDatetime(ByVal cn As SQLiteConnection, ByVal oDataRowView As DataRowView, ByVal cAction As String)
-            Dim nUserId As String
+            Dim nUserId As Integer
             Dim ds As New DataSet
             Dim cQuery As String
             cQuery = "SELECT GETDATE() AS dts"
@@ -289,7 +289,7 @@ ExitProc:
             dsexiste = Nothing
         End Function
         Public Shared Sub SetDatetime(ByVal cn As SQLiteConnection, ByVal oDataRowView As DataRowView, ByVal cAction As String)
-            Dim nUserId As String
+            Dim nUserId As Integer
             Dim ds As New DataSet
             Dim cQuery As String
             cQuery = "SELECT GETDATE() AS dts"

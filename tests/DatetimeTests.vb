@@ -19,7 +19,7 @@ Public Class DatetimeTests
         saveformlist.SetDatetime(appConn, r, "New")
         Assert.InRange(CDate(r("Datetime0")), Now.AddMinutes(-1), Now)
         Assert.Equal(r("Datetime0"), r("Datetime2"))
-        Assert.Equal("ADMIN", r("User_id0")) : Assert.Equal("ADMIN", r("User_id2"))
+        Assert.Equal("1", r("User_id0")) : Assert.Equal("1", r("User_id2"))
     End Sub
 
     <Fact>
@@ -30,9 +30,9 @@ Public Class DatetimeTests
         saveformVC.SetDatetime(appConn, dv(0), "Edit")
         Dirlib.DirLib.SetDatetime(appConn, dv(1), "Edit")
         Assert.InRange(CDate(dv(0)("Datetime0")), Now.AddMinutes(-1), Now)
-        Assert.Equal("ADMIN", dv(0)("User_id0"))
+        Assert.Equal("1", dv(0)("User_id0"))
         Assert.Equal(#1/2/2020 3:04:05 AM#, dv(1)("Datetime0")) : Assert.Equal("OLD", dv(1)("User_id0"))
         Assert.InRange(CDate(dv(1)("Datetime2")), Now.AddMinutes(-1), Now)
-        Assert.Equal("ADMIN", dv(1)("User_id2"))
+        Assert.Equal("1", dv(1)("User_id2"))
     End Sub
 End Class

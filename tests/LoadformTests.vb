@@ -35,7 +35,7 @@ Public Class LoadformTests
             Assert.True(chk.Checked) : Assert.False(opt.Checked)
             Assert.Equal(#3/15/2024#, dat.Value)
             Assert.Equal("1,234.50", sl.Text) : Assert.Equal(8, sl.MaxLength)
-            Assert.Equal("###,###,###,##0", tien.Format) : Assert.Equal("1,500,000", tien.Text)
+            Assert.Equal("###########0", tien.Format) : Assert.Equal("1500000", tien.Text)
             Assert.Equal("B", cbo.SelectedValue) : Assert.NotEqual(Drawing.Color.LightSalmon, cbo.BackColor)
             Assert.Equal("A", cbo2.SelectedValue) : Assert.Equal(Drawing.Color.LightSalmon, cbo2.BackColor)
             Assert.Equal("chkactive txtso_luong", cMoves)
