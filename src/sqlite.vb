@@ -23,13 +23,13 @@ Public Class sqlite
         cSQL = "INSERT INTO " & cTable & "("
         For i = 0 To ds.Tables("cStruct").Columns.Count - 1
             If IsField(toRow, ds.Tables("cStruct").Columns(i).ColumnName) Then
-                cSQL = cSQL & IIf(i = 0, "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
+                cSQL = cSQL & IIf(cSQL.EndsWith("("), "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
             End If
         Next i
         cSQL = cSQL & ") VALUES ("
         For i = 0 To ds.Tables("cStruct").Columns.Count - 1
             If IsField(toRow, ds.Tables("cStruct").Columns(i).ColumnName) Then
-                cSQL = cSQL & IIf(i = 0, "", ",") & _
+                cSQL = cSQL & IIf(cSQL.EndsWith("("), "", ",") & _
                 ConvertVS2SQLType(toRow((ds.Tables("cStruct").Columns(i).ColumnName)), _
                 ds.Tables("cStruct").Columns(i).DataType.ToString)
             End If
@@ -240,7 +240,7 @@ Public Class sqlite
 
         For i = 0 To ds.Tables("cStruct").Columns.Count - 1
             If IsField(toRow, ds.Tables("cStruct").Columns(i).ColumnName) Then
-                cSQL = cSQL & IIf(i = 0, "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
+                cSQL = cSQL & IIf(cSQL.EndsWith(" SET "), "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
                 cSQL = cSQL & "=" & ConvertVS2SQLType(toRow(ds.Tables("cStruct").Columns(i).ColumnName), _
                     ds.Tables("cStruct").Columns(i).DataType.ToString)
             End If
