@@ -1,0 +1,253 @@
+Imports System.Data.OracleClient
+
+' The Oracle helpers on the stand-in: each test opens a fresh SQLite file through getconORA.
+Public Class OracleTests
+    Inherits WithSettings
+    Implements IDisposable
+
+    ' The shared settings go back to the shipped values.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Reg.SetRegistryKey("Service", "oracle.s3db")
+        Reg.SetRegistryKey("CurrUserID", "ADMIN")
+    End Sub
+
+    ' A stand-in database with customers KH01..KH03, named by the Service setting.
+    Private Function Ora(Optional ByVal cExtra As String = "") As OracleConnection
+        Dim cFile As String = WorkDir & Guid.NewGuid.ToString("N") & ".s3db"
+        TestSetup.NewDatabase(cFile, "oracle.sql")
+        Reg.SetRegistryKey("Service", cFile)
+        Dim cn As OracleConnection = getconORA.Getcon(0)
+        Oracle.ORAExecute(cn, "CREATE TABLE dmkh (ma_kh TEXT, ten_kh TEXT, so INTEGER" & cExtra & ")")
+        Oracle.ORAExecute(cn, "INSERT INTO dmkh (ma_kh, ten_kh, so) VALUES ('KH01','An',1),('KH02','Binh',2),('KH03','Cuong',3)")
+        Return cn
+    End Function
+
+    Private Function View(ByVal cn As OracleConnection) As DataView
+        Dim ds As New DataSet
+        Return Oracle.ORARetrieve(cn, "SELECT * FROM dmkh ORDER BY ma_kh", "dmkh", ds).Tables("dmkh").DefaultView
+    End Function
+
+    <Fact>
+    Public Sub RetrieveInsertUpdateDeleteExecute()
+        Dim cn As OracleConnection = Ora()
+        Dim dv As DataView = View(cn)
+        Dim r As DataRow = dv.Table.NewRow
+        r("ma_kh") = "KH04" : r("ten_kh") = "Dung" : r("so") = 4
+        Assert.Equal(1, Oracle.ORAInsert(cn, "dmkh", r))
+        r("ten_kh") = "Dung 2"
+        Assert.Equal(1, Oracle.ORAUpdate(cn, "dmkh", r, "ma_kh = 'KH04'"))
+        Assert.Equal("Dung 2", Oracle.GetRow(cn, "dmkh", "ma_kh = 'KH04'")("ten_kh"))
+        Assert.Equal(4L, Oracle.GetValue(cn, "dmkh", "so", "ma_kh = 'KH04'"))
+        Assert.Equal(1, Oracle.ORADelete(cn, "dmkh", "ma_kh = 'KH04'"))
+        Assert.Null(Oracle.GetRow(cn, "dmkh", "ma_kh = 'KH04'"))
+        Assert.Equal(3, Oracle.ORAExecute(cn, "UPDATE dmkh SET so = 0"))
+        Assert.Equal(3, Oracle.ORADelete(cn, "dmkh", ""))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertsValuesToLiterals()
+        Assert.Equal(" 'AB'", Oracle.ConvertVS2ORAType("AB", ""))
+        Assert.Equal("''", Oracle.ConvertVS2ORAType(DBNull.Value, "System.String"))
+        Assert.Equal("12.5", Oracle.ConvertVS2ORAType(12.5, ""))
+        Assert.Equal("1", Oracle.ConvertVS2ORAType(True, ""))
+        Assert.Equal("'20240131'", Oracle.ConvertVS2ORAType(#1/31/2024#, ""))
+        Assert.Equal("NULL", Oracle.ConvertVS2ORAType(New Object, ""))
+    End Sub
+
+    ' A quote in the value still makes one literal that Oracle (and the stand-in) reads back.
+    <Fact>
+    Public Sub QuoteInValueStaysOneLiteral()
+        Dim cn As OracleConnection = Ora()
+        Oracle.ORAExecute(cn, "UPDATE dmkh SET ten_kh = " & Oracle.ConvertQMC2ORA("O'Brien's") & " WHERE ma_kh = 'KH01'")
+        Assert.Equal("O'Brien's", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH01'"))
+    End Sub
+
+    <Fact>
+    Public Sub IsValidCodeCases()
+        Dim cn As OracleConnection = Ora()
+        ' Exact kind: only an equal code is taken; on edit the record's own code is allowed.
+        Assert.False(Oracle.isValidCode(cn, "KH01 ", "ma_kh", "dmkh", "New", False))
+        Assert.True(Oracle.isValidCode(cn, "KH0", "ma_kh", "dmkh", "New", False))
+        Assert.True(Oracle.isValidCode(cn, "KH01", "ma_kh", "dmkh", "KH01", False))
+        Assert.False(Oracle.isValidCode(cn, "KH02", "ma_kh", "dmkh", "KH01", False))
+        ' Prefix kind: a code that starts or is started by a stored one is taken.
+        Assert.False(Oracle.isValidCode(cn, "KH0", "ma_kh", "dmkh", "New", True))
+        Assert.False(Oracle.isValidCode(cn, "KH011", "ma_kh", "dmkh", "New", True))
+        Assert.True(Oracle.isValidCode(cn, "KH1", "ma_kh", "dmkh", "New", True))
+        Assert.True(Oracle.isValidCode(cn, "KH01", "ma_kh", "dmkh", "KH01", True))
+        Assert.False(Oracle.isValidCode(cn, "KH0", "ma_kh", "dmkh", "KH01", True))
+    End Sub
+
+    <Fact>
+    Public Sub ViewHelpers()
+        Dim dv As DataView = View(Ora())
+        Oracle.SetOrderTo("so DESC", dv)
+        Assert.Equal("KH03", dv(0)("ma_kh"))
+        Oracle.SetFilterTo("so < 3", dv)
+        Assert.Equal(2, dv.Count)
+        Dim r As DataRow = Oracle.AppendBlank(dv)
+        Assert.Equal(DataRowState.Detached, r.RowState)
+        Assert.Equal(3, dv.Count)
+    End Sub
+
+    <Fact>
+    Public Sub RecIDMovesTheCounterOn()
+        Dim cn As OracleConnection = Ora()
+        Assert.Equal("0000000001PN", RecIDORA.GetRecID(cn, " pn "))
+        Assert.InRange(RecIDORA.GetRecID(cn, "PN"), "0000000002PN", "0000000009PN")
+    End Sub
+
+    ' The next dialog: its label's text is kept, and the button giving nAnswer (or none) closes it.
+    Private cSaid As String
+    Private Sub Answer(Optional ByVal nAnswer As DialogResult = DialogResult.None)
+        cSaid = Nothing
+        TestSetup.OnNextForm(Sub(f)
+                                 cSaid = f.Controls.OfType(Of Label).First.Text
+                                 If nAnswer = DialogResult.None Then f.Close() Else f.Controls.OfType(Of Button).First(Function(b) b.DialogResult = nAnswer).PerformClick()
+                             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub GetconAlerts()
+        Ora()
+        Answer()
+        Assert.Equal(ConnectionState.Open, getconORA.Getcon().State)
+        Assert.Equal("Kết nối dữ liệu thành công.", cSaid)
+        Reg.SetRegistryKey("Service", WorkDir & "none.s3db")
+        Answer()
+        Assert.Equal(ConnectionState.Closed, getconORA.Getcon(0).State)
+        Assert.StartsWith("Kết nối dữ liệu không", cSaid)
+    End Sub
+
+    <Fact>
+    Public Sub DirLibShowsAndChecksCodes()
+        Dim cn As OracleConnection = Ora(), f As New Form, lbl As New Label, lbl2 As New Label
+        Dim txt As New TextBox With {.Name = "txtma_kh", .Text = "KH01"}, txt2 As New TextBox With {.Name = "txtKhac"}
+        Dim btn As New Button With {.Name = "cmdSave"}, other As New TextBox With {.Name = "txtOther"}
+        f.Controls.AddRange(New Control() {txt, txt2, other, lbl, btn})
+        Dim d As New DirlibORA.DirLib(txt, lbl, getcon.GetSyscon(), cn, "dmkh", "ma_kh", "ten_kh", "DMKH", "1=1", False, btn)
+        Dim d2 As New DirlibORA.DirLib(txt2, lbl2, getcon.GetSyscon(), cn, "dmkh", "ma_kh", "ten_kh", "DMKH", "so > 9", False, btn)
+        Assert.Equal("An", lbl.Text)
+        f.Show()
+        Dim Check = Sub(t As TextBox, c As String)
+                        t.Focus() : t.Text = c : other.Focus() : Application.DoEvents()
+                    End Sub
+        Check(txt, "KH02")
+        Assert.Equal("KH02|Binh", txt.Text & "|" & lbl.Text)
+        TestSetup.OnNextForm(Sub(g)
+                                 lookupORA.grdLookup.CurrentRowIndex = 2
+                                 g.Close()
+                             End Sub)
+        Check(txt, "X")
+        Assert.Equal("KH03|Cuong", txt.Text & "|" & lbl.Text)
+        lbl2.Text = "?"
+        Check(txt2, "KH01")
+        Assert.Equal("|", txt2.Text & "|" & lbl2.Text)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub SetDatetimeStampsFromSysdate()
+        Dim cn As OracleConnection = Ora(", Datetime0 DATETIME, Datetime2 DATETIME, User_id0 INTEGER, User_id2 INTEGER")
+        Dim dv As DataView = View(cn)
+        Reg.SetRegistryKey("CurrUserID", "7")
+        DirlibORA.DirLib.SetDatetime(cn, dv(0), "New")
+        DirlibORA.DirLib.SetDatetime(cn, dv(1), "Edit")
+        Assert.InRange(CDate(dv(0)("Datetime0")), Now.AddMinutes(-1), Now.AddMinutes(1))
+        Assert.Equal(dv(0)("Datetime0"), dv(0)("Datetime2"))
+        Assert.Equal("7 7", dv(0)("User_id0") & " " & dv(0)("User_id2"))
+        Assert.True(IsDBNull(dv(1)("Datetime0")) And IsDBNull(dv(1)("User_id0")))
+        Assert.Equal(7L, dv(1)("User_id2"))
+    End Sub
+
+    <Fact>
+    Public Sub LookupMatchesOrOpensItsDialog()
+        Dim cn As OracleConnection = Ora(), sys As SQLiteConnection = getcon.GetSyscon()
+        Assert.Equal("Binh", lookupORA.Lookup(sys, cn, "DMKH", "KH02", "1=1", "1=1")("ten_kh"))
+        Dim cSeen As String = ""
+        TestSetup.OnNextForm(Sub(f)
+                                 Dim ts As DataGridTableStyle = lookupORA.grdLookup.TableStyles(0)
+                                 cSeen = f.Text & "|" & ts.GridColumnStyles(0).HeaderText & ts.GridColumnStyles(1).HeaderText & "|" & lookupORA.grdLookup.CurrentRowIndex
+                                 lookupORA.cboLookup.SelectedIndex = 1
+                                 lookupORA.cboOpr.SelectedIndex = 0
+                                 lookupORA.txtValue.Text = "bi"
+                                 lookupORA.cmdFilter.PerformClick()
+                                 cSeen &= "|" & lookupORA.dv.Count
+                                 f.Controls.OfType(Of Button).Last.PerformClick()
+                             End Sub)
+        Assert.Equal("Binh", lookupORA.Lookup(sys, cn, "DMKH", "KH025", "1=1", "1=1")("ten_kh"))
+        Assert.Equal("Danh mục khách hàng|MãTên|2|1", cSeen)
+        TestSetup.OnNextForm(Sub(f)
+                                 ' Keys typed in the grid's cell, as after a click on it.
+                                 Dim tb As TextBox = CType(lookupORA.grdLookup.TableStyles(0).GridColumnStyles(0), DataGridTextBoxColumn).TextBox
+                                 Diagnostics.Process.Start("xdotool", "windowfocus --sync " & tb.Handle.ToInt64 & " type --delay 30 KH03").WaitForExit(9000)
+                                 Application.DoEvents()
+                                 f.Close()
+                             End Sub)
+        Assert.Equal("Cuong", lookupORA.Lookup(sys, cn, "DMKH", "A", "1=1", "1=1")("ten_kh"))
+    End Sub
+
+    ' A directory form: the code box is required, and the name box is saved too.
+    Private Function DirForm(ByVal cCode As String, ByVal cName As String) As Form
+        Dim f As New Form
+        f.Controls.Add(New TextBox With {.Name = "txtma_kh", .Tag = "FCNB", .Text = cCode})
+        f.Controls.Add(New TextBox With {.Name = "txtten_kh", .Tag = "FC", .Text = cName})
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub SaveFormDirChecksThenInsertsUpdatesAndDeletes()
+        Dim cn As OracleConnection = Ora(), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim o As Object = New saveformlistORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
+        Answer()
+        Dim f As Form = DirForm("KH0", "X")
+        saveformlistORA.SaveFormDir(f, "KH0")
+        Assert.Equal("Mã đã có!", cSaid)
+        Assert.False(f.IsDisposed)
+        f = DirForm("KH04", "Dung")
+        saveformlistORA.SaveFormDir(f, "KH04")
+        Assert.True(f.IsDisposed)
+        Assert.Equal("Dung", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH04'"))
+        o = New saveformlistORA(sys, cn, "ma_kh", "dmkh", "Edit", "KH01", dv, 0)
+        saveformlistORA.SaveFormDir(DirForm("KH01", "An 2"), "KH01")
+        Assert.Equal("An 2", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH01'"))
+        Assert.Equal("An 2", dv(0)("ten_kh"))
+        Answer(DialogResult.Yes)
+        saveformlistORA.dirDelete()
+        Assert.Equal("Có chắc xóa không?", cSaid)
+        Assert.Null(Oracle.GetRow(cn, "dmkh", "ma_kh = 'KH01'"))
+        Assert.Equal(3, dv.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SaveFormVoucherInsertsAndUpdates()
+        Dim cn As OracleConnection = Ora(), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim o As New saveformVCORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
+        Answer()
+        saveformVCORA.SaveFormVoucher(DirForm("KH02", "X"), "KH02")
+        Assert.Equal("Số chứng từ đã có!", cSaid)
+        saveformVCORA.SaveFormVoucher(DirForm("PN", "Em"), "PN05")
+        Assert.Equal("Em", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'PN05'"))
+        o = New saveformVCORA(sys, cn, "ma_kh", "dmkh", "Edit", "KH01", dv, 0)
+        saveformVCORA.SaveFormVoucher(DirForm("KH01", "An 3"), "KH01")
+        Assert.Equal("An 3", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH01'"))
+    End Sub
+
+    ' A required field left blank (or holding the empty date mask) stops the save with an alert.
+    <Fact>
+    Public Sub RequiredBlankFieldStopsTheSave()
+        Dim cn As OracleConnection = Ora(), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim o As Object = New saveformlistORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
+        o = New saveformVCORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
+        For Each c As String In New String() {" ", fox.GetEmptyDate}
+            Answer()
+            saveformlistORA.SaveFormDir(DirForm(c, "X"), "KH09")
+            Assert.Equal("Không được để trống!", cSaid)
+            Answer()
+            saveformVCORA.SaveFormVoucher(DirForm(c, "X"), "KH09")
+            Assert.Equal("Không được để trống!", cSaid)
+        Next
+        Assert.Equal(3, dv.Count)
+        Assert.Null(Oracle.GetRow(cn, "dmkh", "ma_kh = 'KH09'"))
+    End Sub
+End Class
