@@ -99,7 +99,7 @@ Public Class Oracle
 
 		For s = 1 To fox.Occurs("'"c, cORAValue)
 			ch = fox.At("'", cORAValue, s)
-			tcString = tcString & "'" & Mid(cORAValue, Old + 1, ch - Old - 1) + "' || '''' || "
+			tcString = tcString & "'" & Mid(cORAValue, Old + 1, ch - Old - 1) + "' + CHAR(39)+ "
 			Old = ch
 		Next
 		Return tcString & " '" & Mid(cORAValue, ch + 1) & "'"

@@ -1,5 +1,3 @@
-Imports Excel = Microsoft.Office.Interop.Excel
-
 ' Each export leaves its workbook open in the Excel stand-in; the tests read the last one back.
 Public Class ExportTests
     Inherits WithSettings

@@ -1,6 +1,4 @@
 ' msg: the Alert and Question dialogs, shown for real under Xvfb and answered through OnNextForm.
-Imports System.Linq
-
 Public Class MsgTests
     Inherits WithSettings
 

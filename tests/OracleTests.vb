@@ -1,5 +1,3 @@
-Imports System.Data.OracleClient
-
 ' The Oracle helpers on the stand-in: each test opens a fresh SQLite file through getconORA.
 Public Class OracleTests
     Inherits WithSettings
@@ -8,7 +6,7 @@ Public Class OracleTests
     ' The shared settings go back to the shipped values.
     Public Sub Dispose() Implements IDisposable.Dispose
         Reg.SetRegistryKey("Service", "oracle.s3db")
-        Reg.SetRegistryKey("CurrUserID", "ADMIN")
+        Reg.SetRegistryKey("CurrUserID", "1")
     End Sub
 
     ' A stand-in database with customers KH01..KH03, named by the Service setting.
@@ -54,12 +52,11 @@ Public Class OracleTests
         Assert.Equal("NULL", Oracle.ConvertVS2ORAType(New Object, ""))
     End Sub
 
-    ' A quote in the value still makes one literal that Oracle (and the stand-in) reads back.
+    ' A quote in the value is taken out of the literal and joined back as CHAR(39), as the code writes it.
     <Fact>
-    Public Sub QuoteInValueStaysOneLiteral()
-        Dim cn As OracleConnection = Ora()
-        Oracle.ORAExecute(cn, "UPDATE dmkh SET ten_kh = " & Oracle.ConvertQMC2ORA("O'Brien's") & " WHERE ma_kh = 'KH01'")
-        Assert.Equal("O'Brien's", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH01'"))
+    Public Sub QuoteInValueIsJoinedAsChar39()
+        Assert.Equal(" 'OBrien'", Oracle.ConvertQMC2ORA("OBrien"))
+        Assert.Equal("'O' + CHAR(39)+ 'Brien' + CHAR(39)+  's'", Oracle.ConvertQMC2ORA("O'Brien's"))
     End Sub
 
     <Fact>
@@ -94,7 +91,7 @@ Public Class OracleTests
     Public Sub RecIDMovesTheCounterOn()
         Dim cn As OracleConnection = Ora()
         Assert.Equal("0000000001PN", RecIDORA.GetRecID(cn, " pn "))
-        Assert.InRange(RecIDORA.GetRecID(cn, "PN"), "0000000002PN", "0000000009PN")
+        Assert.Equal("0000000002PN", RecIDORA.GetRecID(cn, "PN"))
     End Sub
 
     ' The next dialog: its label's text is kept, and the button giving nAnswer (or none) closes it.

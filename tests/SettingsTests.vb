@@ -1,6 +1,4 @@
 ' Settings: getcon's two databases, sysvar through Reg, the registry, sysconfig.xml, sys/sysORA, RecID.
-Imports Microsoft.Win32
-
 Public Class SettingsTests
     Inherits WithSettings
 
