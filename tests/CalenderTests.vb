@@ -43,12 +43,13 @@ Public Class CalenderTests
                                 For Each k In {"4", "6", "3", "5"}
                                     cSteps &= Press(c, k) & ";"
                                 Next
-                                DialogSteps.Xdo(c, "key Escape")
-                                ' Should Escape not arrive, the dialog is closed (with the stepped date) rather than left hanging.
-                                Dim tm As New Timer With {.Interval = 3000, .Enabled = True}
+                                ' Escape goes once the dialog's window is up; should it not arrive, the dialog is
+                                ' closed 3 s later (with the stepped date) rather than left hanging.
+                                Dim nTick As Integer = 0, tm As New Timer With {.Interval = 300, .Enabled = True}
                                 AddHandler tm.Tick, Sub()
-                                                        tm.Stop()
-                                                        c.Close()
+                                                        nTick += 1
+                                                        If nTick = 1 Then XdoOn(c, "key Escape")
+                                                        If nTick = 10 Then tm.Stop() : If c.Visible Then c.Close()
                                                     End Sub
                             End Sub)
             Assert.Equal("2 - 2024;2 - 2025;1 - 2025;1 - 2024;", cSteps)
@@ -67,34 +68,13 @@ Public Class CalenderTests
             Assert.Equal(fox.GetEmptyDate(), t.Text)
             ' Month 31 or day 31 of February: no culture takes it; clicking away leaves the focus in the box.
             Dim pt As Drawing.Point, bFocused As Boolean
-            DialogSteps.RunModal(f, Sub() t.Focus(),
+            ShowSteps(f, Sub() t.Focus(),
                                  Sub() t.Text = "02/31/2024",
                                  Sub() pt = t2.PointToScreen(New Drawing.Point(5, 5)),
-                                 Sub() DialogSteps.Xdo(f, "mousemove " & pt.X & " " & pt.Y & " click 1"),
+                                 Sub() XdoOn(f, "mousemove " & pt.X & " " & pt.Y & " click 1"),
                                  Sub() bFocused = t.Focused)
             Assert.True(bFocused)
             Assert.Equal(Nothing, t.Value)
         End Using
     End Sub
 End Class
-
-' Runs steps one per timer tick while a form is shown modally (so keys and focus behave as for a
-' user), then closes it; Xdo sends a real key or click to the form's window under Xvfb.
-Friend Module DialogSteps
-    Sub RunModal(ByVal f As Form, ByVal ParamArray steps() As Action)
-        Dim q As New Queue(Of Action)(steps)
-        q.Enqueue(AddressOf f.Close)
-        Dim tm As New Timer With {.Interval = 200}
-        AddHandler tm.Tick, Sub()
-                                tm.Stop()
-                                q.Dequeue()()
-                                If q.Count > 0 Then tm.Start()
-                            End Sub
-        tm.Start()
-        f.ShowDialog()
-    End Sub
-
-    Sub Xdo(ByVal f As Form, ByVal cArgs As String)
-        Diagnostics.Process.Start("xdotool", "windowfocus " & f.Handle.ToString() & " " & cArgs).WaitForExit()
-    End Sub
-End Module

@@ -1,37 +1,6 @@
 ' The grids, CharLib and searchkey on forms shown modally under Xvfb (their own message loop, so
 ' ProcessCmdKey runs as in the program), driven by real keys and mouse moves from xdotool.
 Public Class ControlTests
-    Friend Shared Sub Xdo(ByVal cArgs As String)
-        Using p = Diagnostics.Process.Start("xdotool", cArgs)
-            p.WaitForExit()
-        End Using
-    End Sub
-
-    ' Shows f modally, gives its window the X focus, then runs one step a tick; closes it a tick after the last.
-    Friend Shared Sub Run(ByVal f As Form, ByVal ParamArray aSteps() As Action)
-        Dim n As Integer = -1, oErr As Exception = Nothing
-        Dim t As New Timer With {.Interval = 200}
-        AddHandler t.Tick, Sub()
-                               If Not f.Visible Then Exit Sub
-                               Try
-                                   If n < 0 Then
-                                       Xdo("windowfocus --sync " & f.Handle.ToInt64)
-                                   ElseIf n < aSteps.Length Then
-                                       aSteps(n)()
-                                   Else
-                                       t.Stop() : f.Close()
-                                   End If
-                               Catch ex As Exception
-                                   oErr = ex : t.Stop() : f.Close()
-                               End Try
-                               n += 1
-                           End Sub
-        t.Start()
-        f.ShowDialog()
-        t.Stop()
-        If oErr IsNot Nothing Then Throw oErr
-    End Sub
-
     ' A grid on a form over table t (columns A, B, C of text), bound through its DataView.
     Private Shared Function GridForm(ByVal g As DataGrid, ByVal ParamArray aRows() As String) As DataTable
         Dim dt As New DataTable("t"), ts As New DataGridTableStyle With {.MappingName = "t"}
@@ -57,7 +26,7 @@ Public Class ControlTests
         For Each g As DataGrid In {New gridLookup, New gridLookupORA}
             GridForm(g, "a,b,c", "d,e,f")
             Dim lOpen As Boolean = False
-            Run(g.FindForm, Sub() Xdo("key Down"), Sub() Xdo("key Return"), Sub() lOpen = True)
+            ShowSteps(g.FindForm, Sub() Xdo("key Down"), Sub() Xdo("key Return"), Sub() lOpen = True)
             Assert.False(lOpen, g.GetType.Name)
             Assert.Equal(1, g.CurrentRowIndex)
         Next
@@ -69,7 +38,7 @@ Public Class ControlTests
         Dim dt = GridForm(g, "a0,b0,c0", "a1,b1,c1", "a2,b2,c2")
         CType(g.TableStyles(0).GridColumnStyles("B"), DataGridTextBoxColumn).TextBox.Enabled = False
         Dim P = Sub() seen.Add(g.CurrentCell.RowNumber & "," & g.CurrentCell.ColumnNumber)
-        Run(g.FindForm, Sub() Xdo("key Return"), P, Sub() Xdo("type z"), Sub() Xdo("key Down"), P, Sub() Xdo("key Prior"), P)
+        ShowSteps(g.FindForm, Sub() Xdo("key Return"), P, Sub() Xdo("type z"), Sub() Xdo("key Down"), P, Sub() Xdo("key Prior"), P)
         Assert.Equal({"0,2", "1,0", "1,2"}, seen)
         Assert.Equal("z", dt.Rows(0)("C"))
     End Sub
@@ -95,7 +64,7 @@ Public Class ControlTests
         Dim dt = GridForm(g, "0,p,", "1,q,", "2,r,", "3,s,", "4,t,")
         g.dvGrid = dt.DefaultView
         ' Up, the row lands below the one it is dropped on; down, on it.
-        Run(g.FindForm, Drag(g, 4, 1).Concat(Drag(g, 1, 3)).ToArray)
+        ShowSteps(g.FindForm, Drag(g, 4, 1).Concat(Drag(g, 1, 3)).ToArray)
         Assert.Equal("0p 4t 2r 1q 3s", Cells(dt))
     End Sub
 
@@ -107,7 +76,7 @@ Public Class ControlTests
         ' Row 1's key is blank, dragged or dropped on (2 onto 0 lands on 1); then the grid is read-only.
         ' DoScroll there: Mono lays out an editable DataGrid again after a horizontal scroll, at column 0.
         Dim aEnd() As Action = {Sub() g.DoScroll(New ScrollEventArgs(ScrollEventType.ThumbPosition, 150)), Sub() nFirst = g.FirstVisibleColumn}
-        Run(g.FindForm, Drag(g, 1, 2).Concat(Drag(g, 2, 0)).Concat({Sub() g.ReadOnly = True}).Concat(Drag(g, 0, 2)).Concat(aEnd).ToArray)
+        ShowSteps(g.FindForm, Drag(g, 1, 2).Concat(Drag(g, 2, 0)).Concat({Sub() g.ReadOnly = True}).Concat(Drag(g, 0, 2)).Concat(aEnd).ToArray)
         Assert.Equal("0p q 2r", Cells(dt))
         Assert.Equal(1, nFirst)
     End Sub
@@ -118,7 +87,7 @@ Public Class ControlTests
         f.Controls.Add(txt)
         Dim oLib As New Dirlib.CharLib(txt, "Y,N,X")
         Dim P = Sub() seen.Add(txt.Text)
-        Run(f, Sub() Xdo("type N"), P, Sub() Xdo("type ,qy"), P, Sub() Xdo("key space"), P, Sub() Xdo("key space"), P,
+        ShowSteps(f, Sub() Xdo("type N"), P, Sub() Xdo("type ,qy"), P, Sub() Xdo("key space"), P, Sub() Xdo("key space"), P,
             Sub() txt.Text = "", Sub() Xdo("key space"), P)
         Assert.Equal({"N", "N", "X", "Y", "Y"}, seen)
     End Sub
@@ -132,7 +101,7 @@ Public Class ControlTests
             dv.Sort = "B"
             Dim oKey As Object = If(lORA, New searchkeyORA(g, dv), New searchkey(g, dv))
             Dim P = Sub() seen.Add(g.CurrentRowIndex)
-            Run(g.FindForm, Sub() Xdo("type e"), P, Sub() Threading.Thread.Sleep(2100), Sub() Xdo("type b"), P, Sub() Xdo("type z"), P)
+            ShowSteps(g.FindForm, Sub() Xdo("type e"), P, Sub() Threading.Thread.Sleep(2100), Sub() Xdo("type b"), P, Sub() Xdo("type z"), P)
             ' Sorted: Alpha, Bravo, Charlie, Delta, Echo; "BZ" goes on to Charlie.
             Assert.Equal({4, 1, 2}, seen)
         Next

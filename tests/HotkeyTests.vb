@@ -1,11 +1,5 @@
 ' Keys held down in Xvfb with xdotool, read through the user32 stand-in.
 Public Class HotkeyTests
-    Private Shared Sub Xdo(ByVal cArgs As String)
-        Using p = Diagnostics.Process.Start("xdotool", cArgs)
-            p.WaitForExit()
-        End Using
-    End Sub
-
     <Fact>
     Public Sub KeyCheckF1ReadsF1()
         Try

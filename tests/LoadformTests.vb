@@ -28,9 +28,9 @@ Public Class LoadformTests
                 c.DisplayMember = "v" : c.ValueMember = "v" : c.DataSource = items.Copy()
             Next
             Dim cMoves As String = ""
-            DialogSteps.RunModal(f, Sub() Call New Dirlib.LoadformDir().b(f, opts, grid, row),
-                                 Sub() txt.Focus(), Sub() DialogSteps.Xdo(f, "key Return"), Sub() cMoves &= f.ActiveControl.Name,
-                                 Sub() dat.Focus(), Sub() DialogSteps.Xdo(f, "key Return"), Sub() cMoves &= " " & f.ActiveControl.Name)
+            ShowSteps(f, Sub() Call New Dirlib.LoadformDir().b(f, opts, grid, row),
+                                 Sub() txt.Focus(), Sub() XdoOn(f, "key Return"), Sub() cMoves &= f.ActiveControl.Name,
+                                 Sub() dat.Focus(), Sub() XdoOn(f, "key Return"), Sub() cMoves &= " " & f.ActiveControl.Name)
             Assert.Equal("KH01", txt.Text)
             Assert.True(chk.Checked) : Assert.False(opt.Checked)
             Assert.Equal(#3/15/2024#, dat.Value)
@@ -49,7 +49,7 @@ Public Class LoadformTests
             n.Value = 0
             Assert.Equal("0.00", n.Text)
             ' Entered with all selected: a digit replaces it, "." jumps past the point, "-" signs it.
-            DialogSteps.RunModal(f, Sub() n.Focus(), Sub() n.SelectAll(), Sub() DialogSteps.Xdo(f, "key 1 2 period 5 minus"))
+            ShowSteps(f, Sub() n.Focus(), Sub() n.SelectAll(), Sub() XdoOn(f, "key 1 2 period 5 minus"))
             Assert.Equal("-12.50", n.Text)
             Assert.Equal(-12.5, n.Value)
         End Using

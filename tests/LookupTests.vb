@@ -2,30 +2,6 @@
 Public Class LookupTests
     Inherits WithSettings
 
-    ' Real keys under Xvfb, queued for the dialog's own message loop once the action returns.
-    Friend Shared Sub Xdo(ByVal f As Form, ByVal ParamArray cArgs() As String)
-        Diagnostics.Process.Start("xdotool", "windowfocus --sync " & f.Handle.ToString).WaitForExit()
-        For Each cArg In cArgs : Diagnostics.Process.Start("xdotool", cArg).WaitForExit() : Next
-    End Sub
-
-    ' Runs the action on the next dialog; a failure, or the dialog still open 3 s later, closes it
-    ' and Rethrow throws it.
-    Friend Shared Failure As Exception
-    Friend Shared Sub OnDialog(ByVal a As Action(Of Form))
-        Failure = Nothing
-        TestSetup.OnNextForm(Sub(f)
-                                 Try : a(f) : Catch ex As Exception : Failure = ex : f.Close() : End Try
-                                 Dim t As New Timer With {.Interval = 3000, .Enabled = True}
-                                 AddHandler t.Tick, Sub()
-                                                        t.Stop()
-                                                        If f.Visible Then Failure = New Exception(f.Text & " left open") : f.Close()
-                                                    End Sub
-                             End Sub)
-    End Sub
-    Friend Shared Sub Rethrow()
-        If Failure IsNot Nothing Then Throw Failure
-    End Sub
-
     Private Shared Sub Filter(ByVal nField As Integer, ByVal cOpr As String, ByVal cValue As String, ByVal nRows As Integer)
         lookup.cboLookup.SelectedIndex = nField : lookup.cboOpr.Text = cOpr : lookup.txtValue.Text = cValue
         lookup.cmdFilter.PerformClick()
@@ -44,7 +20,7 @@ Public Class LookupTests
                      Dim cols = lookup.grdLookup.TableStyles(0).GridColumnStyles
                      Assert.Equal("Mã", cols(0).HeaderText)
                      Assert.Equal("ten_kh", cols(1).MappingName)
-                     Xdo(f, "type kh01", "key Return")
+                     XdoOn(f, "type kh01", "key Return")
                  End Sub)
         Assert.Equal("KH01", lookup.Lookup(sys, cn, "DMKH", "KH015", "1=1", "1=1")("ma_kh"))
         Rethrow()
@@ -104,7 +80,7 @@ Public Class LookupTests
         Assert.Equal("KH02|Công ty Bình Minh", txt.Text & "|" & lbl.Text)
         OnDialog(Sub(d) d.Controls.OfType(Of Button).Last.PerformClick())
         txt.Text = "KH0"
-        Xdo(f, "mousemove --window " & txt.Handle.ToString & " 5 5 click --repeat 2 --delay 80 1")
+        XdoOn(f, "mousemove --window " & txt.Handle.ToString & " 5 5 click --repeat 2 --delay 80 1")
         For i = 1 To 50 : Application.DoEvents() : Threading.Thread.Sleep(10) : Next
         Rethrow()
         Assert.Equal("KH01|Công ty An Phát", txt.Text & "|" & lbl.Text)

@@ -1,12 +1,12 @@
 ' Obj and ObjORA handlers wired to boxes on a form as the program wires them, typed into with
-' xdotool (see ControlTests.Run).
+' xdotool (see TestSetup.ShowSteps).
 Public Class ObjTests
     ' Types a date, blanks positions 1 to 5 with Delete, types a letter and a digit at 0: text|caret after each.
     Private Shared Function TypeDate(ByVal f As Form, ByVal txt As TextBox) As List(Of String)
         Dim seen As New List(Of String)
         Dim P = Sub() seen.Add(txt.Text & "|" & txt.SelectionStart)
-        ControlTests.Run(f, Sub() txt.Focus(), Sub() txt.Select(0, 0), Sub() ControlTests.Xdo("type 25122024"), P,
-            Sub() txt.Select(1, 5), Sub() ControlTests.Xdo("key Delete"), P, Sub() txt.Select(0, 0), Sub() ControlTests.Xdo("type a1"), P)
+        ShowSteps(f, Sub() txt.Focus(), Sub() txt.Select(0, 0), Sub() Xdo("type 25122024"), P,
+            Sub() txt.Select(1, 5), Sub() Xdo("key Delete"), P, Sub() txt.Select(0, 0), Sub() Xdo("type a1"), P)
         Return seen
     End Function
 
@@ -28,7 +28,7 @@ Public Class ObjTests
             AddHandler txt.KeyPress, AddressOf Obj.txtKeyPressEnter
         End If
         Assert.Equal(aDate, TypeDate(f, txt))
-        ControlTests.Run(f, Sub() txt.Focus(), Sub() ControlTests.Xdo("key Return"))
+        ShowSteps(f, Sub() txt.Focus(), Sub() Xdo("key Return"))
         Assert.Same(txtNext, f.ActiveControl)
     End Sub
 
@@ -50,7 +50,7 @@ Public Class ObjTests
         AddHandler txt.TextChanged, Sub(s, e) If lORA Then ObjORA.txtNumericChanged(txt, "#,##0.00") Else Obj.txtNumericChanged(txt, "#,##0.00")
         AddHandler txt.KeyPress, Sub(s, e) If lORA Then ObjORA.txtNumericKeyPress(e, txt, "#,##0.00") Else Obj.txtNumericKeyPress(e, txt, "#,##0.00")
         Dim P = Sub() seen.Add(txt.Text & "|" & txt.SelectionStart)
-        ControlTests.Run(f, Sub() ControlTests.Xdo("type 1"), P, Sub() ControlTests.Xdo("type 2a34"), P, Sub() ControlTests.Xdo("type .5"), P, Sub() ControlTests.Xdo("type -"), P)
+        ShowSteps(f, Sub() Xdo("type 1"), P, Sub() Xdo("type 2a34"), P, Sub() Xdo("type .5"), P, Sub() Xdo("type -"), P)
         Assert.Equal({"1.00|1", "1,234.00|5", "1,234.50|7", "-1,234.50|0"}, seen)
     End Sub
 
@@ -80,7 +80,7 @@ Public Class ObjTests
                                       errs.Add(e.KeyCode.ToString & " " & ex.Message)
                                   End Try
                               End Sub
-        ControlTests.Run(f, Sub() ControlTests.Xdo("key Left BackSpace Shift_L"), Sub() ControlTests.Xdo("type K"))
+        ShowSteps(f, Sub() Xdo("key Left BackSpace Shift_L"), Sub() Xdo("type K"))
         Assert.Equal(1, errs.Count)
         Assert.StartsWith("K ", errs(0))
         Assert.Contains("syntax error", errs(0))

@@ -12,7 +12,7 @@ Public Class SaveFormTests
 
     ' The dialog's label text, then the button that gives the result asked for.
     Private Shared Sub Answer(ByVal cText As String, ByVal nResult As DialogResult)
-        LookupTests.OnDialog(Sub(d)
+        OnDialog(Sub(d)
                                  Assert.Equal(cText, d.Controls.OfType(Of Label).First.Text)
                                  d.Controls.OfType(Of Button).First(Function(b) b.DialogResult = nResult).PerformClick()
                              End Sub)
@@ -28,7 +28,7 @@ Public Class SaveFormTests
         f.Show()
         Answer("Không được để trống!", DialogResult.OK)
         saveformlist.SaveFormDir(f, "'C3'")
-        LookupTests.Rethrow()
+        Rethrow()
         Assert.Equal("", cbo.Text)
         Assert.True(f.Visible)
         f.Controls.Remove(cbo)
@@ -39,7 +39,7 @@ Public Class SaveFormTests
         Assert.Equal(2, dv.Count)
         Answer("Có chắc xóa không?", DialogResult.Yes)
         saveformlist.dirDelete()
-        LookupTests.Rethrow()
+        Rethrow()
         Assert.Equal("C1", sqlite.GetValue(cn, "kh", "group_concat(ma)", "1=1"))
         Assert.Equal(1, dv.Count)
     End Sub
@@ -54,7 +54,7 @@ Public Class SaveFormTests
         f.Controls.Add(txt)
         Answer("Không được để trống!", DialogResult.OK)
         saveformVC.SaveFormVoucher(f, "")
-        LookupTests.Rethrow()
+        Rethrow()
         txt.Text = "PT1"
         Assert.Throws(Of SQLiteException)(Sub() saveformVC.SaveFormVoucher(f, "'PT1'"))
         Dim ct As New DataTable : ct.Columns.Add("stt") : ct.Columns.Add("ma_vt")

@@ -43,13 +43,70 @@ Public Module TestSetup
 
     ' Runs the action on the next form that opens, once it is shown.
     Public Sub OnNextForm(ByVal oAction As Action(Of Form))
-        Dim nOpen As Integer = Application.OpenForms.Count
+        Dim aOpen As List(Of Form) = Application.OpenForms.Cast(Of Form).ToList()
         Dim oTimer As New Timer With {.Interval = 100}
         AddHandler oTimer.Tick, Sub()
-                                    If Application.OpenForms.Count <= nOpen Then Exit Sub
+                                    Dim oNew As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso Not aOpen.Contains(f))
+                                    If oNew Is Nothing Then Exit Sub
                                     oTimer.Stop()
-                                    oAction(Application.OpenForms(Application.OpenForms.Count - 1))
+                                    oAction(oNew)
                                 End Sub
         oTimer.Start()
+    End Sub
+
+    ' Runs xdotool once for each command under Xvfb, e.g. "key Return".
+    Public Sub Xdo(ByVal ParamArray aCommands() As String)
+        For Each cCommand In aCommands
+            Diagnostics.Process.Start("xdotool", cCommand).WaitForExit()
+        Next
+    End Sub
+
+    ' The same, once the form's window has the X focus.
+    Public Sub XdoOn(ByVal f As Form, ByVal ParamArray aCommands() As String)
+        Xdo("windowfocus --sync " & f.Handle.ToString)
+        Xdo(aCommands)
+    End Sub
+
+    ' Shows f modally, gives its window the X focus, then runs one step a tick; closes it a tick after the last.
+    Public Sub ShowSteps(ByVal f As Form, ByVal ParamArray aSteps() As Action)
+        Dim n As Integer = -1, oErr As Exception = Nothing
+        Dim t As New Timer With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               If Not f.Visible Then Exit Sub
+                               Try
+                                   If n < 0 Then
+                                       XdoOn(f)
+                                   ElseIf n < aSteps.Length Then
+                                       aSteps(n)()
+                                   Else
+                                       t.Stop() : f.Close()
+                                   End If
+                               Catch ex As Exception
+                                   oErr = ex : t.Stop() : f.Close()
+                               End Try
+                               n += 1
+                           End Sub
+        t.Start()
+        f.ShowDialog()
+        t.Stop()
+        If oErr IsNot Nothing Then Throw oErr
+    End Sub
+
+    ' Runs the action on the next dialog; a failure, or the dialog still open 3 s later, closes it
+    ' and Rethrow throws it.
+    Private Failure As Exception
+    Public Sub OnDialog(ByVal a As Action(Of Form))
+        Failure = Nothing
+        TestSetup.OnNextForm(Sub(f)
+                                 Try : a(f) : Catch ex As Exception : Failure = ex : f.Close() : End Try
+                                 Dim t As New Timer With {.Interval = 3000, .Enabled = True}
+                                 AddHandler t.Tick, Sub()
+                                                        t.Stop()
+                                                        If f.Visible Then Failure = New Exception(f.Text & " left open") : f.Close()
+                                                    End Sub
+                             End Sub)
+    End Sub
+    Public Sub Rethrow()
+        If Failure IsNot Nothing Then Throw Failure
     End Sub
 End Module
