@@ -15,7 +15,7 @@ Public Class Oracle
 		lc = "INSERT INTO " & cTable & "("
 		For i = 0 To ds.Tables("cStruct").Columns.Count - 1
 			If IsField(toRow, ds.Tables("cStruct").Columns(i).ColumnName) Then
-				lc = lc & IIf(i = 0, "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
+				lc = lc & IIf(lc.EndsWith("("), "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
 			End If
 		Next
 
@@ -23,7 +23,7 @@ Public Class Oracle
 
 		For i = 0 To ds.Tables("cStruct").Columns.Count - 1
 			If IsField(toRow, ds.Tables("cStruct").Columns(i).ColumnName) Then
-				lc = lc & IIf(i = 0, "", ",") & ConvertVS2ORAType(toRow(ds.Tables("cStruct").Columns(i).ColumnName), ds.Tables("cStruct").Columns(i).DataType.ToString)
+				lc = lc & IIf(lc.EndsWith("("), "", ",") & ConvertVS2ORAType(toRow(ds.Tables("cStruct").Columns(i).ColumnName), ds.Tables("cStruct").Columns(i).DataType.ToString)
 			End If
 		Next
 
@@ -186,7 +186,7 @@ Public Class Oracle
 
 		For i = 0 To ds.Tables("cStruct").Columns.Count - 1
 			If IsField(toRow, ds.Tables("cStruct").Columns(i).ColumnName) Then
-				lc = lc & IIf(i = 0, "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
+				lc = lc & IIf(lc.EndsWith(" SET "), "", ",") & ds.Tables("cStruct").Columns(i).ColumnName
 				lc = lc & "=" & ConvertVS2ORAType(toRow(ds.Tables("cStruct").Columns(i).ColumnName), ds.Tables("cStruct").Columns(i).DataType.ToString)
 			End If
 		Next

@@ -38,8 +38,13 @@ Public Class OracleTests
         Assert.Equal(4L, Oracle.GetValue(cn, "dmkh", "so", "ma_kh = 'KH04'"))
         Assert.Equal(1, Oracle.ORADelete(cn, "dmkh", "ma_kh = 'KH04'"))
         Assert.Null(Oracle.GetRow(cn, "dmkh", "ma_kh = 'KH04'"))
-        Assert.Equal(3, Oracle.ORAExecute(cn, "UPDATE dmkh SET so = 0"))
-        Assert.Equal(3, Oracle.ORADelete(cn, "dmkh", ""))
+        ' A row without the table's first column writes only the columns it holds.
+        Dim p As New DataTable : p.Columns.Add("ten_kh") : p.Columns.Add("so", GetType(Integer))
+        Assert.Equal(1, Oracle.ORAInsert(cn, "dmkh", p.Rows.Add("Em", 5)))
+        Assert.Equal(1, Oracle.ORAUpdate(cn, "dmkh", p.Rows.Add("Em 2", 6), "so = 5"))
+        Assert.Equal("Em 2", Oracle.GetValue(cn, "dmkh", "ten_kh", "so = 6"))
+        Assert.Equal(4, Oracle.ORAExecute(cn, "UPDATE dmkh SET so = 0"))
+        Assert.Equal(4, Oracle.ORADelete(cn, "dmkh", ""))
     End Sub
 
     <Fact>
