@@ -7,7 +7,7 @@ Imports System.Text.RegularExpressions
 Namespace System.Data.OracleClient
     Public NotInheritable Class OracleConnection
         Friend ReadOnly Inner As New SQLiteConnection
-        Private cConnectionString As String = ""
+        Private cConnectionString As String = "", cFile As String = ""
 
         Public Property ConnectionString() As String
             Get
@@ -16,7 +16,8 @@ Namespace System.Data.OracleClient
             Set(ByVal Value As String)
                 cConnectionString = Value
                 Dim m As Match = Regex.Match(Value, "SERVICE_NAME\s*=\s*([^)]*?)\s*\)", RegexOptions.IgnoreCase)
-                Inner.ConnectionString = "Data Source=" & If(m.Success, m.Groups(1).Value, "") & ";"
+                cFile = If(m.Success, m.Groups(1).Value, "")
+                Inner.ConnectionString = "Data Source=" & cFile & ";"
             End Set
         End Property
 
@@ -27,8 +28,7 @@ Namespace System.Data.OracleClient
         End Property
 
         Public Sub Open()
-            Dim cFile As String = New SQLiteConnectionStringBuilder(Inner.ConnectionString).DataSource
-            If cFile = "" Or Not IO.File.Exists(cFile) Then Throw New InvalidOperationException("ORA-12514: no database " & cFile)
+            If Not IO.File.Exists(cFile) Then Throw New InvalidOperationException("ORA-12514: no database " & cFile)
             Inner.Open()
             Using cmd As New SQLiteCommand("CREATE TEMP VIEW IF NOT EXISTS DUAL AS SELECT 'X' AS DUMMY, datetime('now', 'localtime') AS SYSDATE", Inner)
                 cmd.ExecuteNonQuery()
