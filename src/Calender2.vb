@@ -31,6 +31,7 @@ Public Class Calender2
             txtCalender = oText : iAlign = nAlign
             Image = System.Drawing.Image.FromFile(Reg.GetRegistryKey("ImageDir") + "Calender.gif")
             Visible = True : SizeMode = PictureBoxSizeMode.AutoSize
+            Size = Image.Size
             Top = txtCalender.TextBox.Top + (txtCalender.Height - Height)
             Anchor = txtCalender.Anchor
             ' An align of 1 places the icon at the box's left edge; any other value, at its right

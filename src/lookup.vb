@@ -300,7 +300,7 @@ Public Class lookup
                     sqlite.SetFilterTo("", dv)
                     Exit Sub
                 End If
-                cField = Trim(fox.GetWordNum(strFields, cboLookup.SelectedIndex + 1, ","c))
+                cField = Replace(Trim(fox.GetWordNum(strFields, cboLookup.SelectedIndex + 1, ","c)), "~", "")
                 cOpr = Trim(cboOpr.Text)
                 [cType] = dv.Table.Columns(cField).DataType.ToString
                 ' For text, LIKE means "contains", "=" becomes a prefix LIKE, and other
@@ -369,7 +369,7 @@ Public Class lookup
                 sqlite.SetFilterTo("", dv)
                 Exit Sub
             End If
-            cField = Trim(fox.GetWordNum(strFields, cboLookup.SelectedIndex + 1, ","c))
+            cField = Replace(Trim(fox.GetWordNum(strFields, cboLookup.SelectedIndex + 1, ","c)), "~", "")
             cOpr = Trim(cboOpr.Text)
             [cType] = dv.Table.Columns(cField).DataType.ToString
             If ([cType] = "System.Char") OrElse ([cType] = "System.String") Then

@@ -71,7 +71,7 @@ Public Class lookupORA
                 lookupORA.iRow = lookupORA.iRow + 1
             End While
         End If
-        dv.RowFilter = Replace(cKeyCheck, "+", "+")
+        dv.RowFilter = Replace(cKeyCheck, "||", "+")
         If dv.Count < 1 Then dv.RowFilter = "1=1"
 
         Dim grdFrm As New lookupORA.frmLookup
@@ -236,7 +236,7 @@ Public Class lookupORA
                     Exit Sub
                 End If
 
-                cFld = Trim(GetWordNum(lookupORA.strFields, lookupORA.cboLookup.SelectedIndex + 1, ","c))
+                cFld = Replace(Trim(GetWordNum(lookupORA.strFields, lookupORA.cboLookup.SelectedIndex + 1, ","c)), "~", "")
                 cOpr = Trim(lookupORA.cboOpr.Text)
 
                 [cType] = lookupORA.dv.Table.Columns(cFld).DataType.ToString

@@ -69,9 +69,9 @@ Public Class msg
         End With
         With lbl
             .Top = 10
-            ' Only nIcon 1 to 9 moves the label to 50, clear of the 32-pixel picture at left 10.
-            ' Every other value, 11 to 19 included, puts it at 20.
-            If nIcon < 1 Or nIcon > 9 Then
+            ' nIcon 1 to 19, which holds every icon that shows a picture (1 to 4, 11 to 19),
+            ' moves the label to 50, clear of the 32-pixel picture at left 10. Other values put it at 20.
+            If nIcon < 1 Or nIcon > 19 Then
                 .Left = 20
             Else
                 .Left = 50

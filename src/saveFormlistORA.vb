@@ -92,9 +92,7 @@ Public Class saveformlistORA
                         Else
                             .Item(vCode) = 0
                         End If
-                    End If
-
-                    If Left(oControl.Tag, 1) = "F" Then
+                    ElseIf Left(oControl.Tag, 1) = "F" Then
                         If InStr(LCase(oControl.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             Dim oText As TextBox = oControl
                             Dim vCode

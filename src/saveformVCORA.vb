@@ -86,11 +86,10 @@ Public Class saveformVCORA
                         Else
                             .Item(fDRV) = 0
                         End If
-                    End If
-                    ' FL tags also start with F, so checkboxes pass through this block as well;
-                    ' the second tag character selects the conversion: C or T as text, N numeric,
-                    ' D date, anything else as text.
-                    If Left(VControl.Tag, 1) = "F" Then
+                    ElseIf Left(VControl.Tag, 1) = "F" Then
+                        ' FL tags also start with F, but check boxes took the branch above; the
+                        ' second tag character selects the conversion: C or T as text, N numeric,
+                        ' D date, anything else as text.
                         If InStr(LCase(VControl.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             VTxt = VControl
                             cField = Microsoft.VisualBasic.Right(VControl.Name, VControl.Name.Length - 3)
@@ -284,7 +283,7 @@ Public Class searchkey
             nLastKeyDown = Math.Round(TimeOfDay.TimeOfDay.TotalSeconds)
             If nLastKeyDown - nFirstKeyDown > 1 Then
                 Me.strTextSearch = e.KeyChar
-                nFirstKeyDown = 0
+                nFirstKeyDown = nLastKeyDown
                 nLastKeyDown = 0
             ElseIf nLastKeyDown - nFirstKeyDown <= 1 Then
                 strTextSearch = strTextSearch & e.KeyChar
@@ -388,7 +387,7 @@ Public Class searchkeyORA
             nLastKeyDown = Math.Round(TimeOfDay.TimeOfDay.TotalSeconds)
             If nLastKeyDown - nFirstKeyDown > 1 Then
                 Me.strTextSearch = e.KeyChar
-                nFirstKeyDown = 0
+                nFirstKeyDown = nLastKeyDown
                 nLastKeyDown = 0
             ElseIf nLastKeyDown - nFirstKeyDown <= 1 Then
                 strTextSearch = strTextSearch & e.KeyChar

@@ -1,11 +1,19 @@
 Public Class CalenderTests
     Inherits WithSettings
 
-    ' Clicks the calendar picture on the form; the action works the calendar dialog it opens.
+    ' Clicks the calendar picture on the form where a person would; the action works the calendar
+    ' dialog it opens.
     Private Shared Sub OpenCalendar(ByVal f As Form, ByVal oAction As Action(Of Form))
-        TestSetup.OnNextForm(oAction)
+        Dim bDone As Boolean, n As Integer
+        TestSetup.OnNextForm(Sub(c)
+                                 oAction(c) : bDone = True
+                             End Sub)
         Dim pic = f.Controls.OfType(Of PictureBox).First()
-        GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(pic, {EventArgs.Empty})
+        Dim pt = pic.PointToScreen(New Drawing.Point(pic.Width \ 2, pic.Height \ 2))
+        For i = 1 To 30 : Application.DoEvents() : Threading.Thread.Sleep(10) : Next
+        XdoOn(f, "mousemove " & pt.X & " " & pt.Y & " click 1")
+        Do Until bDone Or n > 300 : Application.DoEvents() : Threading.Thread.Sleep(10) : n += 1 : Loop
+        Assert.True(bDone, "no calendar")
     End Sub
 
     ' Day and step buttons share texts ("3" to "6"); the step buttons come last.
@@ -16,13 +24,16 @@ Public Class CalenderTests
 
     <Fact>
     Public Sub PickedDayGoesIntoTheBox()
-        Using f As New Form, t As New txtDate
-            f.Controls.Add(t) : f.Show()
-            t.AddCalenderControl()
-            t.Value = #3/10/2024#
-            OpenCalendar(f, Sub(c) Press(c, "15"))
-            Assert.Equal(#3/15/2024#, t.Value)
-        End Using
+        For Each t As Object In {New txtDate, New txtDateORA}
+            Using f As New Form With {.Width = 400}
+                t.SetBounds(200, 80, 100, 20)
+                f.Controls.Add(t) : f.Show()
+                t.AddCalenderControl()
+                t.Value = #3/10/2024#
+                OpenCalendar(f, Sub(c) Press(c, "15"))
+                Assert.Equal(#3/15/2024#, t.Value)
+            End Using
+        Next
         ' txtDate2 on a tool strip, through Calender2; the empty mask opens on today.
         Using f As New Form, ts As New ToolStrip, t As New txtDate2
             ts.Items.Add(t) : f.Controls.Add(ts) : f.Show()
@@ -43,12 +54,12 @@ Public Class CalenderTests
                                 For Each k In {"4", "6", "3", "5"}
                                     cSteps &= Press(c, k) & ";"
                                 Next
-                                ' Escape goes once the dialog's window is up; should it not arrive, the dialog is
+                                ' Escape goes once the dialog's window is up, again while it stays; should none arrive, the dialog is
                                 ' closed 3 s later (with the stepped date) rather than left hanging.
                                 Dim nTick As Integer = 0, tm As New Timer With {.Interval = 300, .Enabled = True}
                                 AddHandler tm.Tick, Sub()
                                                         nTick += 1
-                                                        If nTick = 1 Then XdoOn(c, "key Escape")
+                                                        If nTick Mod 3 = 1 AndAlso c.Visible Then XdoOn(c, "key Escape")
                                                         If nTick = 10 Then tm.Stop() : If c.Visible Then c.Close()
                                                     End Sub
                             End Sub)

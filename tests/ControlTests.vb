@@ -101,9 +101,11 @@ Public Class ControlTests
             dv.Sort = "B"
             Dim oKey As Object = If(lORA, New searchkeyORA(g, dv), New searchkey(g, dv))
             Dim P = Sub() seen.Add(g.CurrentRowIndex)
-            ShowSteps(g.FindForm, Sub() Xdo("type e"), P, Sub() Threading.Thread.Sleep(2100), Sub() Xdo("type b"), P, Sub() Xdo("type z"), P)
-            ' Sorted: Alpha, Bravo, Charlie, Delta, Echo; "BZ" goes on to Charlie.
-            Assert.Equal({4, 1, 2}, seen)
+            Dim Pause = Sub() Threading.Thread.Sleep(2100)
+            ShowSteps(g.FindForm, Sub() Xdo("type e"), P, Pause, Sub() Xdo("type b"), P, Pause, Sub() Xdo("type d"), P, Sub() Xdo("type z"), P)
+            ' Sorted: Alpha, Bravo, Charlie, Delta, Echo; after each pause the key starts over ("D", not
+            ' "BD"), and "DZ" goes on to Echo.
+            Assert.Equal({4, 1, 3, 4}, seen)
         Next
     End Sub
 End Class

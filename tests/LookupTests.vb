@@ -44,6 +44,10 @@ Public Class LookupTests
                      Filter(3, "=", "03/07/2024", 1)
                      Assert.Equal("A1", lookup.dv(0)("ma"))
                      Filter(0, "=", "", 3)
+                     Filter(4, "=", "true", 2)
+                     lookup.txtValue.Focus() : lookup.txtValue.Text = "false" : lookup.cboOpr.Focus()
+                     Assert.Equal(1, lookup.dv.Count)
+                     lookup.cboLookup.SelectedIndex = 0
                      lookup.txtValue.Focus() : lookup.txtValue.Text = "B" : lookup.cboOpr.Focus()
                      Assert.Equal(1, lookup.dv.Count)
                      f.Controls.OfType(Of Button).Last.PerformClick()
@@ -52,6 +56,27 @@ Public Class LookupTests
                               "@,@,#0,dd/MM/yyyy,@", "50,100,80,80,30", "LK", 2, 1)
         Rethrow()
         Assert.Equal("B2", r("ma"))
+    End Sub
+
+    ' A DirLib2 code box with sKeyIn narrows the list to the names holding the typed text; Enter
+    ' on its last row fills that row.
+    <Fact> Public Sub EnterReturnsTheRowUnderTheCursorOfANarrowedList()
+        Dim sys = getcon.GetSyscon(), cn = getcon.GetConn()
+        sqlite.SQLExecute(cn, "INSERT INTO dmkh VALUES ('KH03', 'Hoa'), ('KH04', 'Cửa hàng Hoa'), ('KH05', 'Hoa Mai')")
+        Try
+            Dim f As New Form, txt As New TextBox With {.Name = "txtMa", .Tag = "CSEARCH"}, lbl As New Label
+            Dim nxt As New TextBox With {.Name = "txtNext"}, cmd As New Button With {.Name = "cmdCancel"}
+            f.Controls.AddRange({txt, lbl, nxt, cmd})
+            Dim o As New Dirlib.DirLib2(txt, lbl, sys, cn, "dmkh", "ma_kh", "ten_kh", "DMKH", "1=1", False, cmd, "ten_kh")
+            f.Show()
+            OnDialog(Sub(d) XdoOn(d, "key Down Down Return"))
+            txt.Focus() : txt.Text = "Hoa" : nxt.Focus()
+            Rethrow()
+            Assert.Equal("KH05|Hoa Mai", txt.Text & "|" & lbl.Text)
+            f.Close()
+        Finally
+            sqlite.SQLExecute(cn, "DELETE FROM dmkh WHERE ma_kh > 'KH02'")
+        End Try
     End Sub
 
     ' DirLib and DirLib2 code boxes on a shown form: focus leaves the box for txtNext (or cmdCancel).

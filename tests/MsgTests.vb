@@ -9,10 +9,12 @@ Public Class MsgTests
             For Each cLanguage As String In {"V", "E"}
                 Reg.SetRegistryKey("Language", cLanguage)
                 For Each nIcon As Byte In {1, 2, 3, 4, 11, 12, 13, 14, 15, 16, 17, 18, 19}
-                    Dim cCaption As String = "", cButton As String = "", bPicture As Boolean
+                    Dim cCaption As String = "", cButton As String = "", bPicture As Boolean, bClear As Boolean
                     TestSetup.OnNextForm(Sub(f)
                                              cCaption = f.Text
-                                             bPicture = f.Controls.OfType(Of PictureBox).Single.Image IsNot Nothing
+                                             Dim oPicture As PictureBox = f.Controls.OfType(Of PictureBox).Single
+                                             bPicture = oPicture.Image IsNot Nothing
+                                             bClear = f.Controls.OfType(Of Label).Single.Left >= oPicture.Right
                                              Dim oButton As Button = f.Controls.OfType(Of Button).Single
                                              cButton = oButton.Text
                                              oButton.PerformClick()
@@ -20,6 +22,7 @@ Public Class MsgTests
                     msg.Alert("Saved", nIcon)
                     Assert.Equal("nordanix", cCaption)
                     Assert.True(bPicture, "icon " & nIcon)
+                    Assert.True(bClear, "text over icon " & nIcon)
                     Assert.Equal(If(cLanguage = "V", "Đồng ý", "&Ok"), cButton)
                 Next
             Next

@@ -164,7 +164,7 @@ Public Class OracleTests
 
     <Fact>
     Public Sub LookupMatchesOrOpensItsDialog()
-        Dim cn As OracleConnection = Ora(), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim cn As OracleConnection = Ora(", ok BOOLEAN"), sys As SQLiteConnection = getcon.GetSyscon()
         Assert.Equal("Binh", lookupORA.Lookup(sys, cn, "DMKH", "KH02", "1=1", "1=1")("ten_kh"))
         Dim cSeen As String = ""
         TestSetup.OnNextForm(Sub(f)
@@ -187,32 +187,56 @@ Public Class OracleTests
                                  f.Close()
                              End Sub)
         Assert.Equal("Cuong", lookupORA.Lookup(sys, cn, "DMKH", "A", "1=1", "1=1")("ten_kh"))
+        ' A check condition joined with ||, as Oracle writes it, narrows the list; a check-box
+        ' column (~) filters by its name.
+        Oracle.ORAExecute(cn, "UPDATE dmkh SET ok = (so <> 2)")
+        TestSetup.OnNextForm(Sub(f)
+                                 cSeen = lookupORA.dv.Count & "|"
+                                 lookupORA.cboLookup.SelectedIndex = 2
+                                 lookupORA.cboOpr.SelectedIndex = 1
+                                 lookupORA.txtValue.Text = "false"
+                                 lookupORA.cmdFilter.PerformClick()
+                                 cSeen &= lookupORA.dv.Count
+                                 f.Controls.OfType(Of Button).Last.PerformClick()
+                             End Sub)
+        Dim r As DataRow = lookupORA.Lookup(sys, cn, "A", "ma_kh", "dmkh", "ma_kh", "1=1", "ma_kh || ten_kh LIKE '%2B%' OR ma_kh || ten_kh LIKE '%3C%'",
+                                            "ma_kh,ten_kh,~ok", "Mã,Tên,Có", "@,@,@", "80,200,30", "KH", 1, 1)
+        Assert.Equal("2|1", cSeen)
+        Assert.Equal("Binh", r("ten_kh"))
     End Sub
 
-    ' A directory form: the code box is required, and the name box is saved too.
-    Private Function DirForm(ByVal cCode As String, ByVal cName As String) As Form
+    ' A directory form: the code box is required; the name, number, date and check boxes are saved too.
+    Private Function DirForm(ByVal cCode As String, ByVal cName As String, Optional ByVal lOk As Boolean = False) As Form
         Dim f As New Form
         f.Controls.Add(New TextBox With {.Name = "txtma_kh", .Tag = "FCNB", .Text = cCode})
         f.Controls.Add(New TextBox With {.Name = "txtten_kh", .Tag = "FC", .Text = cName})
+        f.Controls.Add(New txtNumeric With {.Name = "txtso", .Tag = "FN", .Text = "1 234"})
+        f.Controls.Add(New txtDateORA With {.Name = "txtngay", .Tag = "FD", .Value = #1/31/2024#})
+        f.Controls.Add(New CheckBox With {.Name = "chkok", .Tag = "FL", .Checked = lOk})
         Return f
+    End Function
+
+    ' The saved row's name, number, date and check box.
+    Private Function Saved(ByVal cn As OracleConnection, ByVal cCode As String) As Object
+        Return Oracle.GetValue(cn, "dmkh", "ten_kh || '|' || so || '|' || ngay || '|' || ok", "ma_kh = '" & cCode & "'")
     End Function
 
     <Fact>
     Public Sub SaveFormDirChecksThenInsertsUpdatesAndDeletes()
-        Dim cn As OracleConnection = Ora(), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim cn As OracleConnection = Ora(", ngay DATETIME, ok INTEGER"), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
         Dim o As Object = New saveformlistORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
         Answer()
         Dim f As Form = DirForm("KH0", "X")
         saveformlistORA.SaveFormDir(f, "KH0")
         Assert.Equal("Mã đã có!", cSaid)
         Assert.False(f.IsDisposed)
-        f = DirForm("KH04", "Dung")
+        f = DirForm("KH04", "Dung", True)
         saveformlistORA.SaveFormDir(f, "KH04")
         Assert.True(f.IsDisposed)
-        Assert.Equal("Dung", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH04'"))
+        Assert.Equal("Dung|1234|20240131|1", Saved(cn, "KH04"))
         o = New saveformlistORA(sys, cn, "ma_kh", "dmkh", "Edit", "KH01", dv, 0)
         saveformlistORA.SaveFormDir(DirForm("KH01", "An 2"), "KH01")
-        Assert.Equal("An 2", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH01'"))
+        Assert.Equal("An 2|1234|20240131|0", Saved(cn, "KH01"))
         Assert.Equal("An 2", dv(0)("ten_kh"))
         Answer(DialogResult.Yes)
         saveformlistORA.dirDelete()
@@ -223,16 +247,16 @@ Public Class OracleTests
 
     <Fact>
     Public Sub SaveFormVoucherInsertsAndUpdates()
-        Dim cn As OracleConnection = Ora(), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim cn As OracleConnection = Ora(", ngay DATETIME, ok INTEGER"), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
         Dim o As New saveformVCORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
         Answer()
         saveformVCORA.SaveFormVoucher(DirForm("KH02", "X"), "KH02")
         Assert.Equal("Số chứng từ đã có!", cSaid)
-        saveformVCORA.SaveFormVoucher(DirForm("PN", "Em"), "PN05")
-        Assert.Equal("Em", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'PN05'"))
+        saveformVCORA.SaveFormVoucher(DirForm("PN", "Em", True), "PN05")
+        Assert.Equal("Em|1234|20240131|1", Saved(cn, "PN05"))
         o = New saveformVCORA(sys, cn, "ma_kh", "dmkh", "Edit", "KH01", dv, 0)
         saveformVCORA.SaveFormVoucher(DirForm("KH01", "An 3"), "KH01")
-        Assert.Equal("An 3", Oracle.GetValue(cn, "dmkh", "ten_kh", "ma_kh = 'KH01'"))
+        Assert.Equal("An 3|1234|20240131|0", Saved(cn, "KH01"))
     End Sub
 
     ' A required field left blank (or holding the empty date mask) stops the save with an alert.
