@@ -73,46 +73,28 @@ Public Class ExportTests
 
     <Fact>
     Public Sub ExportReport()
-        Dim e As New Export
-        e.InitOptions(sysConn)
-        e.Export(sysConn, Sales(), "frmBan", "R1")
-        CheckSales()
+        For Each e As Object In {New Export, New ExportORA}
+            e.InitOptions(sysConn)
+            e.Export(sysConn, Sales(), "frmBan", "R1")
+            CheckSales()
+        Next
     End Sub
 
     <Fact>
     Public Sub DirExport()
-        Dim e As New Export
-        e.InitOptions(sysConn)
-        e.DirExport(sysConn, Customers(), "DMKH")
-        CheckCustomers()
+        For Each e As Object In {New Export, New ExportORA}
+            e.InitOptions(sysConn)
+            e.DirExport(sysConn, Customers(), "DMKH")
+            CheckCustomers()
+        Next
     End Sub
 
     <Fact>
     Public Sub ExportFields()
-        Call New Export().Export(Sales(), "ma_kh,~sl", "Mã,SL", "Tồn kho", "@,#0.0", "8,8")
-        CheckStock()
-    End Sub
-
-    <Fact>
-    Public Sub ExportORAReport()
-        Dim e As New ExportORA
-        e.InitOptions(sysConn)
-        e.Export(sysConn, Sales(), "frmBan", "R1")
-        CheckSales()
-    End Sub
-
-    <Fact>
-    Public Sub ExportORADirExport()
-        Dim e As New ExportORA
-        e.InitOptions(sysConn)
-        e.DirExport(sysConn, Customers(), "DMKH")
-        CheckCustomers()
-    End Sub
-
-    <Fact>
-    Public Sub ExportORAFields()
-        Call New ExportORA().Export(Sales(), "ma_kh,~sl", "Mã,SL", "Tồn kho", "@,#0.0", "8,8")
-        CheckStock()
+        For Each e As Object In {New Export, New ExportORA}
+            e.Export(Sales(), "ma_kh,~sl", "Mã,SL", "Tồn kho", "@,#0.0", "8,8")
+            CheckStock()
+        Next
     End Sub
 
     ' m_ip_gia, m_ip_tien and m_ip_sl in Formats, in any case, become the options' patterns with 0 turned into #.
