@@ -15,6 +15,7 @@ Public Class Calender
         Public Sub New(ByVal oText As TextBox, ByVal nAlign As Byte)
             txtCalender = oText
             Image = System.Drawing.Image.FromFile(Reg.GetRegistryKey("ImageDir") + "Calender.gif")
+            AddHandler Disposed, AddressOf Image.Dispose
             Visible = True : SizeMode = PictureBoxSizeMode.AutoSize
             Size = Image.Size
             Top = txtCalender.Top + (txtCalender.Height - Height)

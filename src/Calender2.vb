@@ -30,6 +30,7 @@ Public Class Calender2
         Public Sub New(ByRef oText As ToolStripTextBox, ByVal nAlign As Byte)
             txtCalender = oText : iAlign = nAlign
             Image = System.Drawing.Image.FromFile(Reg.GetRegistryKey("ImageDir") + "Calender.gif")
+            AddHandler Disposed, AddressOf Image.Dispose
             Visible = True : SizeMode = PictureBoxSizeMode.AutoSize
             Size = Image.Size
             Top = txtCalender.TextBox.Top + (txtCalender.Height - Height)
@@ -200,5 +201,6 @@ Public Class Calender2
         ' Blocks until a day click, Escape or a close; only then is the result written to Tag.
         Calender.frmCald.ShowDialog()
         sender.Tag = CStr(Calender.dValue)
+        Calender.frmCald.Dispose()
     End Sub
 End Class

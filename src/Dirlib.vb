@@ -88,7 +88,7 @@ Public Class Dirlib
             isExists = False
             For n = 1 To GetWordCount(cTables, ",")
                 cnt = GetWordNum(cTables, n, ",")
-                cQuery = "IF EXISTS (SELECT * FROM " & cnt & " WHERE " & cField & " = N'" & Replace(cCode, "'", "''") & "') SELECT 1 AS lEx ELSE SELECT 0 AS lEx"
+                cQuery = "SELECT EXISTS (SELECT * FROM " & cnt & " WHERE " & cField & " = '" & Replace(cCode, "'", "''") & "') AS lEx"
                 SQLRetrieve(cn, cQuery, cnt, dsexiste)
                 If dsexiste.Tables(cnt).Rows(0).Item("lEx") = 1 Then
                     isExists = True
@@ -102,7 +102,7 @@ ExitProc:
             Dim nUserId As Integer
             Dim ds As New DataSet
             Dim cQuery As String
-            cQuery = "SELECT GETDATE() AS dts"
+            cQuery = "SELECT datetime(strftime('%s','now'), 'unixepoch', 'localtime') AS dts"
             SQLRetrieve(cn, cQuery, "serverdate", ds)
             Dim currdate As Date = ds.Tables("serverdate").Rows(0).Item("dts")
             ds = Nothing
@@ -224,8 +224,8 @@ ExitProc:
                 cWhere1 = cWhere1 & ")"
 
             End If
-            cQuery = "IF EXISTS(SELECT * FROM " & cTable & " WHERE " & cWhere & cWhere1
-            cQuery = cQuery & ") SELECT 0 AS Value ELSE SELECT 1 AS Value"
+            cQuery = "SELECT CASE WHEN EXISTS(SELECT * FROM " & cTable & " WHERE " & cWhere & cWhere1
+            cQuery = cQuery & ") THEN 0 ELSE 1 END AS Value"
             dsValue = New DataSet
             SQLRetrieve(cn, cQuery, "Value", dsValue)
             isValidCode = (dsValue.Tables("Value").Rows(0).Item("Value") = 1)
@@ -278,7 +278,7 @@ ExitProc:
             isExists = False
             For n = 1 To GetWordCount(cTables, ",")
                 cnt = GetWordNum(cTables, n, ",")
-                cQuery = "IF EXISTS (SELECT * FROM " & cnt & " WHERE " & cField & " = N'" & Replace(cCode, "'", "''") & "') SELECT 1 AS lEx ELSE SELECT 0 AS lEx"
+                cQuery = "SELECT EXISTS (SELECT * FROM " & cnt & " WHERE " & cField & " = '" & Replace(cCode, "'", "''") & "') AS lEx"
                 SQLRetrieve(cn, cQuery, cnt, dsexiste)
                 If dsexiste.Tables(cnt).Rows(0).Item("lEx") = 1 Then
                     isExists = True
@@ -292,7 +292,7 @@ ExitProc:
             Dim nUserId As Integer
             Dim ds As New DataSet
             Dim cQuery As String
-            cQuery = "SELECT GETDATE() AS dts"
+            cQuery = "SELECT datetime(strftime('%s','now'), 'unixepoch', 'localtime') AS dts"
             SQLRetrieve(cn, cQuery, "serverdate", ds)
             Dim currdate As Date = ds.Tables("serverdate").Rows(0).Item("dts")
             ds = Nothing
@@ -425,8 +425,8 @@ ExitProc:
 
             End If
 
-            cQuery = "IF EXISTS(SELECT * FROM " & cTable & " WHERE " & cWhere & cWhere1
-            cQuery = cQuery & ") SELECT 0 AS Value ELSE SELECT 1 AS Value"
+            cQuery = "SELECT CASE WHEN EXISTS(SELECT * FROM " & cTable & " WHERE " & cWhere & cWhere1
+            cQuery = cQuery & ") THEN 0 ELSE 1 END AS Value"
             dsValue = New DataSet
             SQLRetrieve(cn, cQuery, "Value", dsValue)
             isValidCode = (dsValue.Tables("Value").Rows(0).Item("Value") = 1)

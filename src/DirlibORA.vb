@@ -67,8 +67,8 @@ Public Class DirlibORA
             isTmpExists = False
             For iTmp = 1 To fox.GetWordCount(cTables, ",")
                 cName = fox.GetWordNum(cTables, iTmp, ",")
-                cSQLstr = "IF EXISTS (SELECT * FROM " & cName & " WHERE " & cField & _
-                        " = " & "N'" & Replace(cCode, "'", "''") & "') SELECT 1 AS lEx FROM DUAL ELSE SELECT 0 AS lEx FROM DUAL"
+                cSQLstr = "SELECT CASE WHEN EXISTS (SELECT * FROM " & cName & " WHERE " & cField & _
+                        " = " & "N'" & Replace(cCode, "'", "''") & "') THEN 1 ELSE 0 END AS lEx FROM DUAL"
                 ' Each table's result is kept under its own table name in the shared DataSet.
                 Oracle.ORARetrieve(cn, cSQLstr, cName, dsTmp)
                 If dsTmp.Tables(cName).Rows(0)("lEx") = 1 Then

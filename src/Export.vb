@@ -150,9 +150,9 @@ Public Class Export
                     ' View row n goes to sheet row iFirstRow + n - 1, so the first record lands on
                     ' row 5.
                     oCell = sheet.Range(Convert.ToChar(Convert.ToInt16(cFirstCol) + iTmp - 1) & System.Convert.ToString(iFirstRow + iRows - 1))
-                    oCell.Value2 = oRow.Item(cTmpFld)
                     ' DateTime columns are shown as dd/MM/yyyy. A format containing # is applied
-                    ' as given, and anything else is set to text.
+                    ' as given, and anything else is set to text, before the value, so that Excel
+                    ' keeps a text such as 00123 as it is.
                     If dt.Columns(cTmpFld).DataType Is System.Type.GetType("System.DateTime") Then
                         oCell.NumberFormat = "dd/MM/yyyy"
                     ElseIf InStr(cFmt, "#") > 0 Then
@@ -160,6 +160,7 @@ Public Class Export
                     Else
                         oCell.NumberFormat = "@"
                     End If
+                    oCell.Value2 = oRow.Item(cTmpFld)
                 Next
                 iTmp += 1
             Loop

@@ -209,11 +209,9 @@ Public Class ExportORA
                     ' Row i lands at iFirstRow + i - 1, so the data starts directly under the
                     ' header row.
                     Dim ocell As Object = oSheet.Range(Convert.ToChar(Convert.ToInt16(cFirstCol) + col - 1) + Convert.ToString(iFirstRow + i - 1), Missing.Value)
-                    ocell.Value2 = drv(cName1)
-
-
                     ' A DateTime column always gets dd/MM/yyyy, whatever its format entry says.
-                    ' Other columns fall back to text "@" unless their format contains '#'.
+                    ' Other columns fall back to text "@" unless their format contains '#'. The
+                    ' format goes first, so that Excel keeps a text such as 00123 as it is.
                     If dt.Columns(cName1).DataType Is System.Type.GetType("System.DateTime") Then
                         ocell.NumberFormat = "dd/MM/yyyy"
                     ElseIf (InStr(cFormat1, "#") > 0) Then
@@ -221,6 +219,7 @@ Public Class ExportORA
                     Else
                         ocell.NumberFormat = "@"
                     End If
+                    ocell.Value2 = drv(cName1)
                 Next
 
                 col = col + 1

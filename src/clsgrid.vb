@@ -65,8 +65,8 @@ Public Class clsgrid
             If isMouseDown Then
                 RefreshLine(oldHorizontal)
                 ' The row lands just below the hovered row. Row 5 dropped on row 2 goes to 3, and
-                ' row 2 dropped on row 5 goes to 5.
-                If (Me.ncurRow < Me.nRow) Then
+                ' row 2 dropped on row 5 goes to 5. Below the last row (-1) MoveRow2 moves nothing.
+                If (Me.ncurRow < Me.nRow And Me.ncurRow >= 0) Then
                     MoveRow2(Me.nRow, Me.ncurRow + 1)
                 Else
                     MoveRow2(Me.nRow, Me.ncurRow)

@@ -49,7 +49,8 @@ Public Class fox
             If nMode = 1 Then
                 nStartPos = cSearchIn.IndexOf(cSearchFor, nStartPos)
             Else
-                nStartPos = cSearchIn.LastIndexOf(cSearchFor, nStartPos)
+                ' A match at position 0 leaves nothing before it to search.
+                If nStartPos >= 0 Then nStartPos = cSearchIn.LastIndexOf(cSearchFor, nStartPos)
             End If
             If nStartPos < 0 Then
                 Exit For

@@ -4,10 +4,6 @@ Imports System.Data.SQLite
 
 
 Public Class getcon
-    ' Runs before the first connection getcon opens, so SetDatetime's SELECT GETDATE() finds it.
-    Shared Sub New()
-        SQLiteFunction.RegisterFunction(GetType(GETDATE))
-    End Sub
     '=================================================================
     '   > Nội dung:  	lấy kết nối dữ liệu đang chạy (của HDBANGTIEN)
     '=================================================================

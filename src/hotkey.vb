@@ -26,16 +26,15 @@ Public Class hotkey
 
 
     Public Shared Function KeyCheck_Ctrl_A() As Boolean
-        Dim intCtrl, intStandA, iA As Integer
+        Dim intCtrl, iA As Integer
         Dim intCtrlKey, intA As Boolean
         iA = 65
-        intStandA = 97
         intCtrl = 17
         If GetAsyncKeyState(intCtrl) Then
             intCtrlKey = True
         End If
-        ' Either code counts. Or on the raw Integers is bitwise, and any nonzero result is True.
-        If GetAsyncKeyState(iA) Or GetAsyncKeyState(intStandA) Then
+        ' 65 is the A key whatever the case; 97 would be numeric keypad 1.
+        If GetAsyncKeyState(iA) Then
             intA = True
         End If
         If (intCtrlKey = True And intA = True) Then
@@ -45,15 +44,14 @@ Public Class hotkey
         End If
     End Function
     Public Shared Function KeyCheck_Ctrl_F() As Boolean
-        Dim intCtrl, intF, i As Integer
+        Dim intCtrl, i As Integer
         Dim intCtrlKey, intA As Boolean
         i = 70
-        intF = 102
         intCtrl = 17
         If GetAsyncKeyState(intCtrl) Then
             intCtrlKey = True
         End If
-        If (GetAsyncKeyState(i) Or GetAsyncKeyState(intF)) Then
+        If GetAsyncKeyState(i) Then
             intA = True
         End If
         If (intCtrlKey And intA) Then

@@ -70,6 +70,12 @@ Public Class lookup
                 Exit Function
             End If
             dv.Table = ds.Tables(cTable)
+            ' DataView expressions join strings with + rather than ||, so the check condition
+            ' is rewritten. If it hides every row, the view falls back to showing all rows.
+            dv.RowFilter = Replace(cKeyCheck, "||", "+")
+            If dv.Count < 1 Then
+                dv.RowFilter = "1=1"
+            End If
 
             iRow = 0
             ' The start row is searched only when ordering is by a single column, because the
@@ -77,23 +83,17 @@ Public Class lookup
             If InStr(cOrder, ",") = 0 Then
                 sqlite.SetOrderTo(cOrder, dv)
 
-                ' This stops at the last row, so iRow stays within the table even when every
-                ' value is below cLookup. It is a position in the table as retrieved, and
+                ' This stops at the last row, so iRow stays within the view even when every
+                ' value is below cLookup. It is a position in the sorted and filtered view, and
                 ' frmLookup's Load handler moves the grid cursor to it.
-                While iRow < ds.Tables(cTable).Rows.Count - 1
+                While iRow < dv.Count - 1
                     ' This is a plain string comparison of trimmed values, so numeric codes
                     ' compare by text, and "10" sorts before "9".
-                    If Trim(ds.Tables(cTable).Rows(iRow).Item(cOrder)) >= Trim(cLookup) Then
+                    If Trim(dv(iRow).Item(cOrder)) >= Trim(cLookup) Then
                         Exit While
                     End If
                     iRow = iRow + 1
                 End While
-            End If
-            ' DataView expressions join strings with + rather than ||, so the check condition
-            ' is rewritten. If it hides every row, the view falls back to showing all rows.
-            dv.RowFilter = Replace(cKeyCheck, "||", "+")
-            If dv.Count < 1 Then
-                dv.RowFilter = "1=1"
             End If
 
             objForm = New frmLookup
@@ -242,9 +242,9 @@ Public Class lookup
             objForm.Controls.Add(txtValue)
             objForm.Controls.Add(cmdFilter)
             objForm.Controls.Add(cmdSelect)
-            objForm.ShowDialog()
-
-            iRow = grdLookup.CurrentRowIndex
+            ' Only OK (the select button or Enter) takes the row; closing the dialog takes none.
+            If objForm.ShowDialog() = DialogResult.OK Then iRow = grdLookup.CurrentRowIndex Else iRow = -1
+            objForm.Dispose() : tipFilter.Dispose()
             ' CurrentRowIndex indexes the view, so the row returned follows the current sort
             ' and filter. -1 means no row, which returns Nothing.
             If iRow < 0 Then objReturn = Nothing Else objReturn = dv(iRow).Row

@@ -60,19 +60,19 @@ Public Class lookupORA
             Return Nothing
         End If
         dv.Table = ds.Tables(cTable)
+        dv.RowFilter = Replace(cKeyCheck, "||", "+")
+        If dv.Count < 1 Then dv.RowFilter = "1=1"
 
         lookupORA.iRow = 0
         If InStr(cOrder, ",") = 0 Then
             Oracle.SetOrderTo(cOrder, dv)
-            While lookupORA.iRow < ds.Tables(cTable).Rows.Count - 1
-                If Trim(ds.Tables(cTable).Rows(lookupORA.iRow)(cOrder)) >= Trim(cLookup) Then
+            While lookupORA.iRow < dv.Count - 1
+                If Trim(dv(lookupORA.iRow)(cOrder)) >= Trim(cLookup) Then
                     Exit While
                 End If
                 lookupORA.iRow = lookupORA.iRow + 1
             End While
         End If
-        dv.RowFilter = Replace(cKeyCheck, "||", "+")
-        If dv.Count < 1 Then dv.RowFilter = "1=1"
 
         Dim grdFrm As New lookupORA.frmLookup
         With grdFrm
@@ -202,9 +202,9 @@ Public Class lookupORA
         grdFrm.Controls.Add(lookupORA.txtValue)
         grdFrm.Controls.Add(lookupORA.cmdFilter)
         grdFrm.Controls.Add(btnReturn)
-        grdFrm.ShowDialog()
-
-        lookupORA.iRow = lookupORA.grdLookup.CurrentRowIndex
+        ' Only OK (the select button or Enter) takes the row; closing the dialog takes none.
+        If grdFrm.ShowDialog() = DialogResult.OK Then lookupORA.iRow = lookupORA.grdLookup.CurrentRowIndex Else lookupORA.iRow = -1
+        grdFrm.Dispose() : tooltip1.Dispose() : lookupORA.cmdFilter.Font.Dispose()
         If lookupORA.iRow < 0 Then
             toRow = Nothing
         Else

@@ -118,6 +118,10 @@ Public Class msg
         ' is stored as 162.
         btn.Left = (frm.Width - btn.Width) / 2
         frm.ShowDialog()
+        ' Once closed, the pictures loaded from files and the form are let go.
+        btn.Image.Dispose()
+        If pic.Image IsNot Nothing Then pic.Image.Dispose()
+        frm.Dispose()
     End Sub
     ''' <summary>
     ''' Hiển thị hộp thoại thông báo dạng Question, với thiết lập mặc định.
@@ -214,7 +218,10 @@ Public Class msg
         btn1.Left = (frm.Width - 2 * btn1.Width - 10) / 2
         btn0.Left = btn1.Left + btn1.Width + 10
         ' Any other way of closing, including the title-bar close box, returns 0 just like No.
-        If frm.ShowDialog = Windows.Forms.DialogResult.Yes Then
+        ' Once closed, the pictures loaded from files and the form are let go.
+        Dim eResult As DialogResult = frm.ShowDialog
+        pic.Image.Dispose() : btn1.Image.Dispose() : btn0.Image.Dispose() : frm.Dispose()
+        If eResult = Windows.Forms.DialogResult.Yes Then
             Return 1
         Else
             Return 0

@@ -62,7 +62,7 @@ Public Class Oracle
 				If IsDBNull(eValue) Then
 					Return "0"
 				Else
-					Return eValue.ToString
+					Return Convert.ToString(eValue, Globalization.CultureInfo.InvariantCulture)
 				End If
 			Case "System.Boolean"
 				If IsDBNull(eValue) Then
@@ -78,9 +78,15 @@ Public Class Oracle
 				End If
 			Case "System.DateTime"
 				If IsDBNull(eValue) Then
-					Return "Convert(DateTime, NULL)"
+					Return "NULL"
 				Else
-					Return "'" & Format(eValue, "yyyyMMdd") & "'"
+					Return "TO_DATE('" & Format(eValue, "yyyy-MM-dd HH:mm:ss") & "', 'YYYY-MM-DD HH24:MI:SS')"
+				End If
+			Case "System.Byte[]", "System.Guid"
+				If IsDBNull(eValue) Then
+					Return "NULL"
+				Else
+					Return "HEXTORAW('" & BitConverter.ToString(If(TypeOf eValue Is Guid, eValue.ToByteArray, eValue)).Replace("-", "") & "')"
 				End If
 			Case Else
 				Return "NULL"
@@ -99,7 +105,7 @@ Public Class Oracle
 
 		For s = 1 To fox.Occurs("'"c, cORAValue)
 			ch = fox.At("'", cORAValue, s)
-			tcString = tcString & "'" & Mid(cORAValue, Old + 1, ch - Old - 1) + "' + CHAR(39)+ "
+			tcString = tcString & "'" & Mid(cORAValue, Old + 1, ch - Old - 1) + "' || CHR(39) || "
 			Old = ch
 		Next
 		Return tcString & " '" & Mid(cORAValue, ch + 1) & "'"

@@ -120,8 +120,9 @@ Public Class saveformlistORA
                             End If
                         Else
                             Dim oCmb As ComboBox = oControl
-                            ' A combo stores its SelectedValue, not the shown text.
-                            Dim vKey As String = oCmb.SelectedValue.ToString.Trim
+                            ' A combo stores its SelectedValue, not the shown text; none selected
+                            ' stores "".
+                            Dim vKey As String = If(oCmb.SelectedValue, "").ToString.Trim
                             Dim vCode As Object, [cType] As String
                             vCode = Right(oControl.Name, oControl.Name.Length - 3)
                             [cType] = Mid(oControl.Tag, 2, 1)

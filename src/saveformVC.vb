@@ -92,9 +92,9 @@ Public Class saveformVC
         Dim mrow As DataRowView
         Dim mdr As DataRow
 
-        Dim i As Integer = oVoucherDetailDataview.Table.Rows.Count
+        Dim i As Integer = oVoucherDetailDataview.Count
         Try
-            For m = 0 To i
+            For m = 0 To i - 1
                 mrow = oVoucherDetailDataview.Item(m)
                 ' Renumbers lines as three-digit text in view order: index 0 gives "001", 9 gives
                 ' "010" and 99 gives "100". From index 999 on, the number simply grows longer.
@@ -120,7 +120,9 @@ Public Class saveformVC
                     End If
                 End If
             Next m
-        Catch
+        Catch ex As Exception
+            ' A line that can't be written stops the save, and the user is told.
+            msg.Alert(ex.Message, 1)
         End Try
     End Sub
     Public Shared Sub SaveFormVoucher(ByVal frmVoucher As Form, ByVal strKeyField As String)
@@ -223,7 +225,7 @@ Public Class saveformVC
                         Else  'Combobox
                             Dim lostrvalue As String
                             Dim mCBO As ComboBox = ctrl
-                            lostrvalue = mCBO.SelectedValue.ToString.Trim
+                            lostrvalue = If(mCBO.SelectedValue, "").ToString.Trim
                             Dim oA1 As Object
                             oA1 = Microsoft.VisualBasic.Right(ctrl.Name, ctrl.Name.Length - 3)
                             strKey = Mid(ctrl.Tag, 2, 1)
@@ -262,13 +264,13 @@ Public Class saveformVC
                     End If
                 Else
                     ' "1=1" lets every key term start with " AND ". Each key field adds "field =
-                    ' literal" from the current row.
+                    ' literal" from the old key, so a record whose key was edited is still found.
                     Dim cWhere As String = "1=1"
                     Dim mrow As Integer
                     Dim ofield As String
                     For mrow = 1 To fox.GetWordCount(cFieldKey, ","c)
                         ofield = Trim(fox.GetWordNum(cFieldKey, mrow, ","c))
-                        cWhere = cWhere & " AND " & ofield & " = " & sqlite.ConvertVS2SQLType(oVoucherDatarowView.Item(ofield), "")
+                        cWhere = cWhere & " AND " & ofield & " = " & Trim(fox.GetWordNum(strOldCode, mrow, ","c))
                     Next mrow
                     If Len(cBaseTableVoucher.Trim) = 0 Then
                         sqlite.SQLUpdate(appConn, cTableVoucher, mdr, cWhere)
@@ -287,11 +289,11 @@ Public Class saveformVC
     '============================================================
     Public Shared Sub SetDatetime(ByVal cn As System.Data.SQLite.SQLiteConnection, ByVal oDataRowView As DataRowView, ByVal cAction As String)
         Dim ods As New DataSet
-        Dim cSql As String = "SELECT GETDATE() AS dts"
+        Dim cSql As String = "SELECT datetime(strftime('%s','now'), 'unixepoch', 'localtime') AS dts"
         sqlite.SQLRetrieve(cn, cSql, "serverdate", ods)
         Dim dts As Date
-        ' The timestamp comes from the database query rather than the local clock, and only the
-        ' first row is read.
+        ' The timestamp comes from the database query (SQLite's local time), and only the first
+        ' row is read.
         dts = ods.Tables("serverdate").Rows(0).Item("dts")
         ods = Nothing
         Dim mUserID As String = Reg.GetRegistryKey("CurrUserID")

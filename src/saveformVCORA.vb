@@ -116,8 +116,9 @@ Public Class saveformVCORA
                             End If
                         Else
                             vCmb = VControl
-                            ' Combos store their SelectedValue, not the displayed text.
-                            strTmp = vCmb.SelectedValue.ToString.Trim
+                            ' Combos store their SelectedValue, not the displayed text; none
+                            ' selected stores "".
+                            strTmp = If(vCmb.SelectedValue, "").ToString.Trim
                             cField = Microsoft.VisualBasic.Right(VControl.Name, VControl.Name.Length - 3)
                             nType = Mid(VControl.Tag, 2, 1)
                             If nType = "C" Then

@@ -42,7 +42,7 @@ Public Class saveformlist
             Dim cField As String
             ' strOldCode joins the converted values of every key field with ", ", in the order
             ' they appear in cFieldKey. isValidCode receives it on edits, so the record's own key
-            ' is not reported as a duplicate.
+            ' is not reported as a duplicate, and the update finds the record by it.
             cField = fox.GetWordNum(saveformlist.cFieldKey, 1, ",")
             strOldCode = sqlite.ConvertVS2SQLType(oDirDatarowView.Item(cField), "") '- Trường hợp Sửa
             For i As Integer = 2 To fox.GetWordCount(saveformlist.cFieldKey, ",")
@@ -174,8 +174,8 @@ Public Class saveformlist
                         Dim strValue As String
                         Dim ControlCombo As ComboBox = CType(ctl, System.Windows.Forms.ComboBox)
                         ' For combo boxes the bound SelectedValue is stored, not the displayed
-                        ' text.
-                        strValue = ControlCombo.SelectedValue.ToString().Trim()
+                        ' text; none selected stores "".
+                        strValue = If(ControlCombo.SelectedValue, "").ToString().Trim()
                         fieldname = Microsoft.VisualBasic.Right(ctl.Name, ctl.Name.Length - 3)
                         fieldtype = Mid(ctl.Tag, 2, 1)
                         If fieldtype = "C" Then
@@ -219,7 +219,7 @@ Public Class saveformlist
                 For i = 1 To fox.GetWordCount(cFieldKey, ",")
                     Dim cField As String
                     cField = Trim(fox.GetWordNum(cFieldKey, i, ","))
-                    strcondition = strcondition + " AND " & cField & " = " & sqlite.ConvertVS2SQLType(oDirDatarowView.Item(cField), "")
+                    strcondition = strcondition + " AND " & cField & " = " & Trim(fox.GetWordNum(strOldCode, i, ","))
                 Next
                 If Len(cBaseTableDir.Trim()) = 0 Then
                     sqlite.SQLUpdate(appConn, cTableDir, dr, strcondition)
@@ -270,8 +270,8 @@ Public Class saveformlist
         Dim oDs As New DataSet
 
 
-        ' The timestamp comes from a database query, not from the client clock.
-        cSQL = "SELECT GETDATE() AS dts"
+        ' The timestamp comes from a database query: SQLite's local time.
+        cSQL = "SELECT datetime(strftime('%s','now'), 'unixepoch', 'localtime') AS dts"
         sqlite.SQLRetrieve(cn, cSQL, "serverdate", oDs)
         dtmDatetime = oDs.Tables("serverdate").Rows(0).Item("dts")
         oDs = Nothing

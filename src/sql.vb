@@ -74,7 +74,7 @@ Public Class sql
                 If IsDBNull(eValue) Then
                     Return "0"
                 Else
-                    Return eValue.ToString
+                    Return Convert.ToString(eValue, Globalization.CultureInfo.InvariantCulture)
                 End If
             Case "System.Boolean"
                 If IsDBNull(eValue) Then
@@ -94,6 +94,14 @@ Public Class sql
                 Else
                     Return "'" & Format(eValue, "yyyyMMdd HH:mm:ss") & "'"
                 End If
+            Case "System.Byte[]", "System.Guid"
+                If IsDBNull(eValue) Then
+                    Return "NULL"
+                ElseIf TypeOf eValue Is Guid Then
+                    Return "'" & eValue.ToString & "'"
+                Else
+                    Return "0x" & BitConverter.ToString(eValue).Replace("-", "")
+                End If
 
         End Select
         Return "NULL"
@@ -108,7 +116,7 @@ Public Class sql
             nLast = 0
             For xyz = 1 To fox.Occurs("'"c, CType(cSQLValue, String))
                 nLoc = fox.At("'", CType(cSQLValue, String), xyz)
-                cOut += "'" & Mid(cSQLValue, nLast + 1, nLoc - nLast - 1) & "' + CHAR(39)+ "
+                cOut += "N'" & Mid(cSQLValue, nLast + 1, nLoc - nLast - 1) & "' + CHAR(39)+ "
                 nLast = nLoc
             Next xyz
             Return cOut & " N'" & Mid(cSQLValue, nLoc + 1) & "'"

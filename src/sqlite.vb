@@ -53,9 +53,9 @@ Public Class sqlite
 
     Public Shared Function SQLExecute(ByRef toConn As SQLiteConnection, _
                                 ByVal tcSQL As String)
-        Dim loSQL As New SQLiteCommand(tcSQL, toConn)
-
-        Return loSQL.ExecuteNonQuery()
+        Using loSQL As New SQLiteCommand(tcSQL, toConn)
+            Return loSQL.ExecuteNonQuery()
+        End Using
     End Function
 
     Public Shared Function ConvertVS2SQLType(ByVal eValue As Object, ByVal sType As String)
@@ -78,7 +78,7 @@ Public Class sqlite
                 If IsDBNull(eValue) Then
                     Return "0"
                 Else
-                    Return eValue.ToString
+                    Return Convert.ToString(eValue, Globalization.CultureInfo.InvariantCulture)
                 End If
             Case "System.Boolean"
                 If IsDBNull(eValue) Then
@@ -88,16 +88,22 @@ Public Class sqlite
                 End If
             Case "System.Date"
                 If IsDBNull(eValue) Then
-                    Return "Convert(DateTime, NULL)"
+                    Return "NULL"
                 Else
 
                     Return "'" & Format(eValue, "yyyyMMdd") & "'"
                 End If
             Case "System.DateTime"
                 If IsDBNull(eValue) Then
-                    Return "Convert(DateTime, NULL)"
+                    Return "NULL"
                 Else
-                    Return "'" & Format(eValue, "yyyyMMdd") & "'"
+                    Return "'" & Format(eValue, "yyyy-MM-dd HH:mm:ss") & "'"
+                End If
+            Case "System.Byte[]", "System.Guid"
+                If IsDBNull(eValue) Then
+                    Return "NULL"
+                Else
+                    Return "X'" & BitConverter.ToString(If(TypeOf eValue Is Guid, eValue.ToByteArray, eValue)).Replace("-", "") & "'"
                 End If
             Case Else
                 Return "NULL"

@@ -63,8 +63,12 @@ Public Class ControlTests
         Dim g As New clsgrid With {.cFieldKey = "A"}
         Dim dt = GridForm(g, "0,p,", "1,q,", "2,r,", "3,s,", "4,t,")
         g.dvGrid = dt.DefaultView
-        ' Up, the row lands below the one it is dropped on; down, on it.
-        ShowSteps(g.FindForm, Drag(g, 4, 1).Concat(Drag(g, 1, 3)).ToArray)
+        ' Up, the row lands below the one it is dropped on; down, on it; let go below the last row, nowhere.
+        Dim Below = Sub()
+                        Dim b = g.GetCellBounds(4, 1), p = g.PointToScreen(New Drawing.Point(b.X + 5, b.Bottom + 50))
+                        Xdo("mousemove " & p.X & " " & p.Y)
+                    End Sub
+        ShowSteps(g.FindForm, Drag(g, 4, 1).Concat(Drag(g, 1, 3)).Concat(Drag(g, 2, 4).Take(3)).Concat({Below, Sub() Xdo("mouseup 1")}).ToArray)
         Assert.Equal("0p 4t 2r 1q 3s", Cells(dt))
     End Sub
 

@@ -14,12 +14,15 @@ Public Class DatetimeTests
     Public Sub NewRecordGetsBothStamps()
         Dim appConn = getcon.GetConn()
         Dim dv = View(appConn)
-        sqlite.AppendBlank(dv)
-        Dim r = dv(dv.Count - 1)
-        saveformlist.SetDatetime(appConn, r, "New")
-        Assert.InRange(CDate(r("Datetime0")), Now.AddMinutes(-1), Now)
-        Assert.Equal(r("Datetime0"), r("Datetime2"))
-        Assert.Equal("1", r("User_id0")) : Assert.Equal("1", r("User_id2"))
+        Dim aSet As Action(Of SQLiteConnection, DataRowView, String)() = {AddressOf saveformlist.SetDatetime, AddressOf Dirlib.DirLib2.SetDatetime}
+        For Each SetDatetime In aSet
+            sqlite.AppendBlank(dv)
+            Dim r = dv(dv.Count - 1)
+            SetDatetime(appConn, r, "New")
+            Assert.InRange(CDate(r("Datetime0")), Now.AddMinutes(-1), Now)
+            Assert.Equal(r("Datetime0"), r("Datetime2"))
+            Assert.Equal("1", r("User_id0")) : Assert.Equal("1", r("User_id2"))
+        Next
     End Sub
 
     <Fact>

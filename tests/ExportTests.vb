@@ -22,7 +22,7 @@ Public Class ExportTests
     Private Function Sales() As DataView
         Dim t As New DataTable
         t.Columns.Add("ma_kh") : t.Columns.Add("ngay", GetType(Date)) : t.Columns.Add("gia", GetType(Double)) : t.Columns.Add("sl", GetType(Double))
-        t.Rows.Add("KH01", #3/5/2024#, 1234.5, 2) : t.Rows.Add("KH02", #12/31/2024#, 10, 0.5)
+        t.Rows.Add("00123", #3/5/2024#, 1234.5, 2) : t.Rows.Add("KH02", #12/31/2024#, 10, 0.5)
         Return t.DefaultView
     End Function
 
@@ -60,7 +60,7 @@ Public Class ExportTests
     End Sub
 
     Private Sub CheckSales()
-        CheckSheet("BÁN HÀNG", "Mã |Ngày |Giá | |", "A:D", "KH01 @|03/05/2024 00:00:00 dd/MM/yyyy|1234.5 #.##| |", "KH02 @|12/31/2024 00:00:00 dd/MM/yyyy|10 #.##| |")
+        CheckSheet("BÁN HÀNG", "Mã |Ngày |Giá | |", "A:D", "00123 @|03/05/2024 00:00:00 dd/MM/yyyy|1234.5 #.##| |", "KH02 @|12/31/2024 00:00:00 dd/MM/yyyy|10 #.##| |")
     End Sub
 
     Private Sub CheckCustomers()
@@ -68,7 +68,7 @@ Public Class ExportTests
     End Sub
 
     Private Sub CheckStock()
-        CheckSheet("TỒN KHO", "Mã |SL | | |", "A:C", "KH01 @|2 #0.0| | |", "KH02 @|0.5 #0.0| | |")
+        CheckSheet("TỒN KHO", "Mã |SL | | |", "A:C", "00123 @|2 #0.0| | |", "KH02 @|0.5 #0.0| | |")
     End Sub
 
     <Fact>
@@ -139,7 +139,7 @@ Public Class ExportTests
     Public Sub MissingFieldStopsFill()
         For Each e As Object In {New Export, New ExportORA}
             e.Export(Sales(), "ma_kh,zz,gia", "A,B,C", "t", "@,@,#.#", "8,8,8")
-            Assert.Equal("KH01 @| | | |", Row(5))
+            Assert.Equal("00123 @| | | |", Row(5))
             Assert.True(Sheet().Range("A:D").AutoFitted)
         Next
     End Sub

@@ -9,6 +9,7 @@ Public Class FoxTests
         Assert.Equal(6, fox.RAt("a", "banana", 1))
         Assert.Equal(2, fox.RAt("a", "banana", 3))
         Assert.Equal(0, fox.RAt("x", "banana", 1))
+        Assert.Equal(0, fox.RAt("b", "banana", 2))
         Assert.Equal("a", fox.GetWordNum("a,,b", 1, ","c))
         Assert.Equal("", fox.GetWordNum("a,,b", 2, ","c))
         Assert.Equal("b", fox.GetWordNum("a,,b", 3, ","c))

@@ -24,6 +24,26 @@ Public Class LookupTests
                  End Sub)
         Assert.Equal("KH01", lookup.Lookup(sys, cn, "DMKH", "KH015", "1=1", "1=1")("ma_kh"))
         Rethrow()
+        ' Closed without choosing, the dialog gives no row.
+        OnDialog(Sub(f) f.Close())
+        Assert.Null(lookup.Lookup(sys, cn, "DMKH", "KH015", "1=1", "1=1"))
+        Rethrow()
+    End Sub
+
+    ' The code checks of DirLib and DirLib2: a code in any of the tables named, and a code taken
+    ' but for the record's own.
+    <Fact> Public Sub CodeExistsAndIsValid()
+        Dim cn = getcon.GetConn()
+        Dim aExists As Func(Of SQLiteConnection, String, String, String, Boolean)() = {AddressOf Dirlib.DirLib.isExists, AddressOf Dirlib.DirLib2.isExists}
+        Dim aValid As Func(Of SQLiteConnection, String, String, String, String, Boolean, Object)() = {AddressOf Dirlib.DirLib.isValidCode, AddressOf Dirlib.DirLib2.isValidCode}
+        For i = 0 To 1
+            Assert.True(aExists(i)(cn, "KH02", "ma_kh", "dmkh"))
+            Assert.False(aExists(i)(cn, "KH09", "ma_kh", "dmkh"))
+            Assert.False(aValid(i)(cn, "'KH01'", "ma_kh", "dmkh", "New", False))
+            Assert.True(aValid(i)(cn, "'KH09'", "ma_kh", "dmkh", "New", False))
+            Assert.True(aValid(i)(cn, "'KH01'", "ma_kh", "dmkh", "'KH01'", False))
+            Assert.False(aValid(i)(cn, "'KH02'", "ma_kh", "dmkh", "'KH01'", False))
+        Next
     End Sub
 
     <Fact> Public Sub ColumnsFiltersAndSelect()

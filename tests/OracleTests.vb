@@ -45,23 +45,34 @@ Public Class OracleTests
         Assert.Equal("Em 2", Oracle.GetValue(cn, "dmkh", "ten_kh", "so = 6"))
         Assert.Equal(4, Oracle.ORAExecute(cn, "UPDATE dmkh SET so = 0"))
         Assert.Equal(4, Oracle.ORADelete(cn, "dmkh", ""))
+        ' A quote in a name, a date's time of day, a null date and a blob.
+        Oracle.ORAExecute(cn, "ALTER TABLE dmkh ADD ngay DATETIME")
+        Oracle.ORAExecute(cn, "ALTER TABLE dmkh ADD anh BLOB")
+        Dim q As New DataTable : q.Columns.Add("ma_kh") : q.Columns.Add("ten_kh") : q.Columns.Add("ngay", GetType(Date)) : q.Columns.Add("anh", GetType(Byte()))
+        Oracle.ORAInsert(cn, "dmkh", q.Rows.Add("KH05", "O'Brien's", #1/31/2024 10:11:12 AM#, New Byte() {0, 255}))
+        Oracle.ORAInsert(cn, "dmkh", q.Rows.Add("KH06", "Ơ'", DBNull.Value, DBNull.Value))
+        Dim r5 As DataRow = Oracle.GetRow(cn, "dmkh", "ma_kh = 'KH05'"), r6 As DataRow = Oracle.GetRow(cn, "dmkh", "ma_kh = 'KH06'")
+        Assert.Equal("O'Brien's|01/31/2024 10:11:12|Ơ'", r5("ten_kh") & "|" & r5("ngay") & "|" & r6("ten_kh"))
+        Assert.Equal(New Byte() {0, 255}, r5("anh"))
+        Assert.True(IsDBNull(r6("ngay")) And IsDBNull(r6("anh")))
     End Sub
 
     <Fact>
     Public Sub ConvertsValuesToLiterals()
         Assert.Equal(" 'AB'", Oracle.ConvertVS2ORAType("AB", ""))
         Assert.Equal("''", Oracle.ConvertVS2ORAType(DBNull.Value, "System.String"))
-        Assert.Equal("12.5", Oracle.ConvertVS2ORAType(12.5, ""))
+        InCulture("de-DE", Sub() Assert.Equal("12.5", Oracle.ConvertVS2ORAType(12.5, "")))
         Assert.Equal("1", Oracle.ConvertVS2ORAType(True, ""))
-        Assert.Equal("'20240131'", Oracle.ConvertVS2ORAType(#1/31/2024#, ""))
+        Assert.Equal("TO_DATE('2024-01-31 10:11:12', 'YYYY-MM-DD HH24:MI:SS')", Oracle.ConvertVS2ORAType(#1/31/2024 10:11:12 AM#, ""))
+        Assert.Equal("NULL", Oracle.ConvertVS2ORAType(DBNull.Value, "System.DateTime"))
         Assert.Equal("NULL", Oracle.ConvertVS2ORAType(New Object, ""))
     End Sub
 
-    ' A quote in the value is taken out of the literal and joined back as CHAR(39), as the code writes it.
+    ' A quote in the value is taken out of the literal and joined back with || CHR(39) ||.
     <Fact>
-    Public Sub QuoteInValueIsJoinedAsChar39()
+    Public Sub QuoteInValueIsJoinedAsChr39()
         Assert.Equal(" 'OBrien'", Oracle.ConvertQMC2ORA("OBrien"))
-        Assert.Equal("'O' + CHAR(39)+ 'Brien' + CHAR(39)+  's'", Oracle.ConvertQMC2ORA("O'Brien's"))
+        Assert.Equal("'O' || CHR(39) || 'Brien' || CHR(39) ||  's'", Oracle.ConvertQMC2ORA("O'Brien's"))
     End Sub
 
     <Fact>
@@ -130,6 +141,8 @@ Public Class OracleTests
         Dim d As New DirlibORA.DirLib(txt, lbl, getcon.GetSyscon(), cn, "dmkh", "ma_kh", "ten_kh", "DMKH", "1=1", False, btn)
         Dim d2 As New DirlibORA.DirLib(txt2, lbl2, getcon.GetSyscon(), cn, "dmkh", "ma_kh", "ten_kh", "DMKH", "so > 9", False, btn)
         Assert.Equal("An", lbl.Text)
+        Assert.True(DirlibORA.DirLib.isExists(cn, "KH02", "ma_kh", "dmkh"))
+        Assert.False(DirlibORA.DirLib.isExists(cn, "KH09", "ma_kh", "dmkh"))
         f.Show()
         Dim Check = Sub(t As TextBox, c As String)
                         t.Focus() : t.Text = c : other.Focus() : Application.DoEvents()
@@ -138,7 +151,7 @@ Public Class OracleTests
         Assert.Equal("KH02|Binh", txt.Text & "|" & lbl.Text)
         TestSetup.OnNextForm(Sub(g)
                                  lookupORA.grdLookup.CurrentRowIndex = 2
-                                 g.Close()
+                                 g.Controls.OfType(Of Button).Last.PerformClick()
                              End Sub)
         Check(txt, "X")
         Assert.Equal("KH03|Cuong", txt.Text & "|" & lbl.Text)
@@ -184,9 +197,12 @@ Public Class OracleTests
                                  Dim tb As TextBox = CType(lookupORA.grdLookup.TableStyles(0).GridColumnStyles(0), DataGridTextBoxColumn).TextBox
                                  Diagnostics.Process.Start("xdotool", "windowfocus --sync " & tb.Handle.ToInt64 & " type --delay 30 KH03").WaitForExit(9000)
                                  Application.DoEvents()
-                                 f.Close()
+                                 f.Controls.OfType(Of Button).Last.PerformClick()
                              End Sub)
         Assert.Equal("Cuong", lookupORA.Lookup(sys, cn, "DMKH", "A", "1=1", "1=1")("ten_kh"))
+        ' Closed without choosing, the dialog gives no row.
+        TestSetup.OnNextForm(Sub(f) f.Close())
+        Assert.Null(lookupORA.Lookup(sys, cn, "DMKH", "A", "1=1", "1=1"))
         ' A check condition joined with ||, as Oracle writes it, narrows the list; a check-box
         ' column (~) filters by its name.
         Oracle.ORAExecute(cn, "UPDATE dmkh SET ok = (so <> 2)")
@@ -205,7 +221,8 @@ Public Class OracleTests
         Assert.Equal("Binh", r("ten_kh"))
     End Sub
 
-    ' A directory form: the code box is required; the name, number, date and check boxes are saved too.
+    ' A directory form: the code box is required; the name, number, date and check boxes are saved
+    ' too, and a group combo with nothing chosen.
     Private Function DirForm(ByVal cCode As String, ByVal cName As String, Optional ByVal lOk As Boolean = False) As Form
         Dim f As New Form
         f.Controls.Add(New TextBox With {.Name = "txtma_kh", .Tag = "FCNB", .Text = cCode})
@@ -213,6 +230,7 @@ Public Class OracleTests
         f.Controls.Add(New txtNumeric With {.Name = "txtso", .Tag = "FN", .Text = "1 234"})
         f.Controls.Add(New txtDateORA With {.Name = "txtngay", .Tag = "FD", .Value = #1/31/2024#})
         f.Controls.Add(New CheckBox With {.Name = "chkok", .Tag = "FL", .Checked = lOk})
+        f.Controls.Add(New ComboBox With {.Name = "cbonhom", .Tag = "FC"})
         Return f
     End Function
 
@@ -223,7 +241,7 @@ Public Class OracleTests
 
     <Fact>
     Public Sub SaveFormDirChecksThenInsertsUpdatesAndDeletes()
-        Dim cn As OracleConnection = Ora(", ngay DATETIME, ok INTEGER"), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim cn As OracleConnection = Ora(", ngay DATETIME, ok INTEGER, nhom TEXT"), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
         Dim o As Object = New saveformlistORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
         Answer()
         Dim f As Form = DirForm("KH0", "X")
@@ -233,10 +251,10 @@ Public Class OracleTests
         f = DirForm("KH04", "Dung", True)
         saveformlistORA.SaveFormDir(f, "KH04")
         Assert.True(f.IsDisposed)
-        Assert.Equal("Dung|1234|20240131|1", Saved(cn, "KH04"))
+        Assert.Equal("Dung|1234|2024-01-31 00:00:00|1", Saved(cn, "KH04"))
         o = New saveformlistORA(sys, cn, "ma_kh", "dmkh", "Edit", "KH01", dv, 0)
         saveformlistORA.SaveFormDir(DirForm("KH01", "An 2"), "KH01")
-        Assert.Equal("An 2|1234|20240131|0", Saved(cn, "KH01"))
+        Assert.Equal("An 2|1234|2024-01-31 00:00:00|0", Saved(cn, "KH01"))
         Assert.Equal("An 2", dv(0)("ten_kh"))
         Answer(DialogResult.Yes)
         saveformlistORA.dirDelete()
@@ -247,16 +265,16 @@ Public Class OracleTests
 
     <Fact>
     Public Sub SaveFormVoucherInsertsAndUpdates()
-        Dim cn As OracleConnection = Ora(", ngay DATETIME, ok INTEGER"), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
+        Dim cn As OracleConnection = Ora(", ngay DATETIME, ok INTEGER, nhom TEXT"), dv As DataView = View(cn), sys As SQLiteConnection = getcon.GetSyscon()
         Dim o As New saveformVCORA(sys, cn, "ma_kh", "dmkh", "New", "", dv, -1)
         Answer()
         saveformVCORA.SaveFormVoucher(DirForm("KH02", "X"), "KH02")
         Assert.Equal("Số chứng từ đã có!", cSaid)
         saveformVCORA.SaveFormVoucher(DirForm("PN", "Em", True), "PN05")
-        Assert.Equal("Em|1234|20240131|1", Saved(cn, "PN05"))
+        Assert.Equal("Em|1234|2024-01-31 00:00:00|1", Saved(cn, "PN05"))
         o = New saveformVCORA(sys, cn, "ma_kh", "dmkh", "Edit", "KH01", dv, 0)
         saveformVCORA.SaveFormVoucher(DirForm("KH01", "An 3"), "KH01")
-        Assert.Equal("An 3|1234|20240131|0", Saved(cn, "KH01"))
+        Assert.Equal("An 3|1234|2024-01-31 00:00:00|0", Saved(cn, "KH01"))
     End Sub
 
     ' A required field left blank (or holding the empty date mask) stops the save with an alert.

@@ -107,20 +107,23 @@ Public Class SqlRuleTests
         Assert.Equal(" N'x'", sql.ConvertVS2SQLType("x", "System.String"))
         Assert.Equal("''", sql.ConvertVS2SQLType(DBNull.Value, "System.String"))
         Assert.Equal("2.5", sql.ConvertVS2SQLType(2.5, "System.Double"))
+        InCulture("de-DE", Sub() Assert.Equal("2.5", sql.ConvertVS2SQLType(2.5, "System.Double")))
         Assert.Equal("0", sql.ConvertVS2SQLType(DBNull.Value, "System.Int32"))
         Assert.Equal("1", sql.ConvertVS2SQLType(True, "System.Boolean"))
         Assert.Equal("0", sql.ConvertVS2SQLType(DBNull.Value, "System.Boolean"))
         Assert.Equal("'20240131 10:11:12'", sql.ConvertVS2SQLType(#1/31/2024 10:11:12 AM#, "System.DateTime"))
         Assert.Equal("Convert(DateTime, NULL)", sql.ConvertVS2SQLType(DBNull.Value, "System.DateTime"))
         Assert.Equal("7", sql.ConvertVS2SQLType(7, ""))
-        Assert.Equal("NULL", sql.ConvertVS2SQLType(Guid.Empty, "System.Guid"))
+        Assert.Equal("'00000000-0000-0000-0000-000000000000'", sql.ConvertVS2SQLType(Guid.Empty, "System.Guid"))
+        Assert.Equal("0x00FF", sql.ConvertVS2SQLType(New Byte() {0, 255}, "System.Byte[]"))
+        Assert.Equal("NULL", sql.ConvertVS2SQLType(DBNull.Value, "System.Byte[]"))
     End Sub
 
     <Fact>
     Public Sub ConvertQMC2SQLJoinsQuotesWithChar39()
         Assert.Equal(" N'abc'", sql.ConvertQMC2SQL("abc"))
-        Assert.Equal("'O' + CHAR(39)+  N'Brien'", sql.ConvertQMC2SQL("O'Brien"))
-        Assert.Equal("'a' + CHAR(39)+ 'b' + CHAR(39)+  N'c'", sql.ConvertQMC2SQL("a'b'c"))
-        Assert.Equal("'' + CHAR(39)+  N''", sql.ConvertQMC2SQL("'"))
+        Assert.Equal("N'Ơ' + CHAR(39)+  N'Brien'", sql.ConvertQMC2SQL("Ơ'Brien"))
+        Assert.Equal("N'a' + CHAR(39)+ N'b' + CHAR(39)+  N'c'", sql.ConvertQMC2SQL("a'b'c"))
+        Assert.Equal("N'' + CHAR(39)+  N''", sql.ConvertQMC2SQL("'"))
     End Sub
 End Class

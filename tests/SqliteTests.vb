@@ -33,11 +33,28 @@ Public Class SqliteTests
         Assert.Equal("O'Brien's", sqlite.GetValue(cn, "cust", "ten", "ma = 'C1'"))
         Assert.Null(sqlite.GetRow(cn, "cust", "ma = 'C9'"))
         Assert.Null(sqlite.GetValue(cn, "cust", "ten", "ma = 'C9'"))
-        r("ngay") = DBNull.Value ' a null date is given as Convert(DateTime, NULL), which SQLite refuses
-        Assert.Throws(Of SQLiteException)(Function() sqlite.SQLInsert(cn, "cust", r))
         Assert.Equal(1, sqlite.SQLDelete(cn, "cust", "ma = 'C1'"))
         Assert.Equal(1, sqlite.SQLDelete(cn, "cust", ""))
         Assert.Equal(0L, sqlite.GetValue(cn, "cust", "COUNT(*)", "1=1"))
+    End Sub
+
+    ' A null date, a date's time of day, a fraction where the culture writes a decimal comma, and a blob.
+    <Fact> Public Sub NullDateTimeFractionAndBlobKeepTheirValues()
+        Dim cn = getcon.GetConn()
+        sqlite.SQLExecute(cn, "DROP TABLE IF EXISTS val; CREATE TABLE val (ma TEXT, ngay DATETIME, tien NUMERIC, anh BLOB)")
+        Dim t As New DataTable
+        t.Columns.Add("ma") : t.Columns.Add("ngay", GetType(Date)) : t.Columns.Add("tien", GetType(Double)) : t.Columns.Add("anh", GetType(Byte()))
+        InCulture("de-DE", Sub()
+                               sqlite.SQLInsert(cn, "val", t.Rows.Add("A", DBNull.Value, 1.5, New Byte() {0, 1, 255}))
+                               sqlite.SQLInsert(cn, "val", t.Rows.Add("B", #1/2/2024 10:11:12 AM#, 2.25, DBNull.Value))
+                               sqlite.SQLUpdate(cn, "val", t.Rows(0), "ma = 'A'")
+                           End Sub)
+        Dim a = sqlite.GetRow(cn, "val", "ma = 'A'"), b = sqlite.GetRow(cn, "val", "ma = 'B'")
+        Assert.True(IsDBNull(a("ngay")))
+        Assert.Equal(1.5D, a("tien"))
+        Assert.Equal(New Byte() {0, 1, 255}, a("anh"))
+        Assert.Equal(#1/2/2024 10:11:12 AM#, b("ngay"))
+        Assert.Equal(2.25D, b("tien"))
     End Sub
 
     <Fact> Public Sub ValidCodeExactAndPrefix()

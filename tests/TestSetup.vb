@@ -54,6 +54,13 @@ Public Module TestSetup
         oTimer.Start()
     End Sub
 
+    ' Runs a under the culture named, e.g. de-DE, which writes 2.5 as "2,5".
+    Public Sub InCulture(ByVal cName As String, ByVal a As Action)
+        Dim oOld As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(cName)
+        Try : a() : Finally : Threading.Thread.CurrentThread.CurrentCulture = oOld : End Try
+    End Sub
+
     ' Runs xdotool once for each command under Xvfb, e.g. "key Return".
     Public Sub Xdo(ByVal ParamArray aCommands() As String)
         For Each cCommand In aCommands

@@ -24,7 +24,20 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Range
+        Private oValue As Object
+
+        ' As in Excel, a text written to a cell that is not formatted as text ("@") is taken as a
+        ' number when it reads as one, so "00123" becomes 123.
         Public Property Value2 As Object
+            Get
+                Return oValue
+            End Get
+            Set(ByVal Value As Object)
+                Dim nValue As Double
+                If TypeOf Value Is String AndAlso Not "@".Equals(NumberFormat) AndAlso Double.TryParse(CStr(Value), nValue) Then Value = nValue
+                oValue = Value
+            End Set
+        End Property
         Public Property NumberFormat As Object
         Public Property MergeCells As Object = False
         Public Property AutoFitted As Boolean

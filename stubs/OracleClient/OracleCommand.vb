@@ -1,5 +1,5 @@
-' Stand-in for Oracle's OracleCommand and OracleDataAdapter, run on the connection's SQLite file;
-' :name parameters are added by their bare name.
+' Stand-in for Oracle's OracleCommand and OracleDataAdapter, run on the connection's SQLite file
+' (OracleConnection.InSQLite); :name parameters are added by their bare name.
 Imports System.Data.SQLite
 
 Namespace System.Data.OracleClient
@@ -7,7 +7,7 @@ Namespace System.Data.OracleClient
         Friend ReadOnly Inner As SQLiteCommand
 
         Public Sub New(ByVal cSQL As String, ByVal oConn As OracleConnection)
-            Inner = New SQLiteCommand(cSQL, oConn.Inner)
+            Inner = New SQLiteCommand(OracleConnection.InSQLite(cSQL), oConn.Inner)
         End Sub
 
         Public ReadOnly Property Parameters() As SQLiteParameterCollection
@@ -25,7 +25,7 @@ Namespace System.Data.OracleClient
         Private ReadOnly Inner As SQLiteDataAdapter
 
         Public Sub New(ByVal cSQL As String, ByVal oConn As OracleConnection)
-            Inner = New SQLiteDataAdapter(cSQL, oConn.Inner)
+            Inner = New SQLiteDataAdapter(OracleConnection.InSQLite(cSQL), oConn.Inner)
         End Sub
 
         Public Sub New(ByVal oCmd As OracleCommand)
