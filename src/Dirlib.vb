@@ -479,7 +479,6 @@ ExitProc:
                         If InStr(LCase(ofrm.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             Dim txtTxt As TextBox
                             txtTxt = ofrm
-                            txtTxt = ofrm
                             Try
                                 txtTxt.Text = row1.Item(sFld)
                             Catch ex As Exception
@@ -492,7 +491,6 @@ ExitProc:
                             Dim cboCombo As ComboBox
                             Dim nItems As Integer, i As Integer
 
-                            cboCombo = ofrm
                             cboCombo = ofrm
                             Try
                                 nItems = cboCombo.Items.Count
@@ -516,7 +514,6 @@ ExitProc:
                         If InStr(LCase(ofrm.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             Dim txtDate As txtDate
                             txtDate = ofrm
-                            txtDate = ofrm
                             Try
                                 txtDate.Value = row1.Item(sFld)
                             Catch ex As Exception
@@ -529,7 +526,6 @@ ExitProc:
                             Dim cboCombo As ComboBox
                             Dim nItems As Integer, i As Integer
 
-                            cboCombo = ofrm
                             cboCombo = ofrm
                             Try
                                 nItems = cboCombo.Items.Count
@@ -553,7 +549,6 @@ ExitProc:
                         If InStr(LCase(ofrm.GetType.ToString), "system.windows.forms.combobox") <= 0 Then
                             Dim txtNumber As txtNumeric
                             txtNumber = ofrm
-                            txtNumber = ofrm
                             If Mid(DataGridView1.Columns(Right(ofrm.Name, ofrm.Name.Length - 3)).DefaultCellStyle.Format, 1, 1) = "#" Then
                                 txtNumber.Format = DataGridView1.Columns(Right(ofrm.Name, ofrm.Name.Length - 3)).DefaultCellStyle.Format
                             Else
@@ -576,7 +571,6 @@ ExitProc:
                             Dim cboCombo As ComboBox
                             Dim nItems As Integer, i As Integer
 
-                            cboCombo = ofrm
                             cboCombo = ofrm
                             Try
                                 nItems = cboCombo.Items.Count

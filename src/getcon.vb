@@ -11,7 +11,6 @@ Public Class getcon
         ' If reading the "database" element fails, the path becomes empty and the connection is
         ' returned closed.
         Dim appConn As New SQLiteConnection
-        Dim bss3db As Boolean = False
 
         Try
 
@@ -42,7 +41,6 @@ Public Class getcon
     '=================================================================
     Public Shared Function GetConn(Optional ByVal strConn As String = "") As SQLiteConnection
         Dim appConn As New SQLiteConnection
-        Dim bss3db As Boolean = False
         Try
 
             ' Same folder as GetSyscon but a different database file. Any failure leaves the

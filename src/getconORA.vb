@@ -9,7 +9,6 @@ Public Class getconORA
     '=================================================================
     Public Shared Function Getcon(Optional ByVal type As Short = 1) As OracleConnection
         Dim uDB As New OracleConnection
-        Dim bss3db As Boolean = False
 
         ' Host, Port, Service, User and Password are read from the registry on every call.
         uDB.ConnectionString = _

@@ -39,7 +39,7 @@ Public Class lookup
              ByVal cWidth As String, ByVal cTitle As String, _
              ByVal nDfF As Integer, ByVal nDfO As Integer) As DataRow
         Dim objReturn As DataRow
-        Dim nRt As Long, nIndent As Long, j As Long, k As Long, iCount As Long
+        Dim k As Long
 
         ' search ----------------------
         ' ------------------------------
@@ -53,7 +53,7 @@ Public Class lookup
             Dim objForm As frmLookup
             Dim nHeight As Long, nWidth As Long
 
-            Dim objGrid As gridLookup, objFilter As searchkey, cSql As String
+            Dim objFilter As searchkey, cSql As String
             Dim objColumn As DataGridTextBoxColumn
             Dim objBool As DataGridBoolColumn
             Dim objStyle As DataGridTableStyle
@@ -248,8 +248,6 @@ Public Class lookup
             ' CurrentRowIndex indexes the view, so the row returned follows the current sort
             ' and filter. -1 means no row, which returns Nothing.
             If iRow < 0 Then objReturn = Nothing Else objReturn = dv(iRow).Row
-
-            objGrid = Nothing
         End If
         Return (objReturn)
 
@@ -292,7 +290,7 @@ Public Class lookup
         ''' </summary>
         Private Sub Filter(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Click
             Dim Value As String, cField As String, cOpr As String
-            Dim [cType] As String, nFirst As Long
+            Dim [cType] As String
             Dim cFilter As String
             Try
                 Value = Trim(txtValue.Text)
@@ -361,7 +359,7 @@ Public Class lookup
     ''' </summary>
     Public Shared Sub filter2(ByVal sender As Object, ByVal e As EventArgs)
         Dim Value As String, cField As String, cOpr As String
-        Dim [cType] As String, nFirst As Long
+        Dim [cType] As String
         Dim cFilter As String
         Try
             Value = Trim(txtValue.Text)

@@ -1,4 +1,3 @@
-Imports nordanix.nordanix.main
 Imports System.Windows
 
 Public Class saveformVC

@@ -229,7 +229,6 @@ Public Class searchkey
     End Sub
     Private Function SearchInDv(ByVal cSearchedString As String, ByVal dvSearch As DataView) As Integer
         Dim nRow, nPos As Integer
-        Dim oDT As DataTable
         Dim cFieldSearchName As String = dvSearch.Sort
 
 
@@ -241,8 +240,6 @@ Public Class searchkey
         If cFieldSearchName.IndexOf("[") >= 0 Then
             cFieldSearchName = Trim(cFieldSearchName.Substring(cFieldSearchName.IndexOf("[") + 1, cFieldSearchName.IndexOf("]") - cFieldSearchName.IndexOf("[") - 1))
         End If
-        oDT = dvSearch.Table
-
         nRow = 0
 
         Do While nRow < dvSearch.Count
@@ -254,8 +251,6 @@ Public Class searchkey
             End If
             nRow = nRow + 1
         Loop
-
-        oDT = Nothing
 
         ' No match returns 0, the first row.
         Return nPos
@@ -343,7 +338,6 @@ Public Class searchkeyORA
     End Sub
     Private Function SearchInDv(ByVal cSearchedString As String, ByVal dvSearch As DataView) As Integer
         Dim nRow, nPos As Integer
-        Dim oDT As DataTable
         Dim cFieldSearchName As String = dvSearch.Sort
 
         If Trim(cFieldSearchName) = "" Then
@@ -352,8 +346,6 @@ Public Class searchkeyORA
         If cFieldSearchName.IndexOf("[") >= 0 Then
             cFieldSearchName = Trim(cFieldSearchName.Substring(cFieldSearchName.IndexOf("[") + 1, cFieldSearchName.IndexOf("]") - cFieldSearchName.IndexOf("[") - 1))
         End If
-        oDT = dvSearch.Table
-
         nRow = 0
 
         Do While nRow < dvSearch.Count
@@ -362,8 +354,6 @@ Public Class searchkeyORA
             End If
             nRow = nRow + 1
         Loop
-
-        oDT = Nothing
 
         Return nPos
 
