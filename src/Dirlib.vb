@@ -609,7 +609,7 @@ ExitProc:
 
         End Sub
         Public Shared Sub txtKeyPressEnter(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
-            If e.KeyChar = Chr(13) Then
+            If e.KeyChar = ChrW(Keys.Enter) Then
                 SendKeys.Send("{Tab}")
             End If
         End Sub

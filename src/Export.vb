@@ -83,7 +83,7 @@ Public Class Export
         Dim oExcel As Excel.Application = New Excel.Application
 
         If oExcel Is Nothing Then
-            msg.Alert("ERROR: EXCEL couldn't be started!", 1)
+            msg.Alert("ERROR: EXCEL couldn't be started!", typeMSG.Critical)
             System.Environment.ExitCode = 0
             Exit Sub
         End If
@@ -98,7 +98,7 @@ Public Class Export
         ' xlWBATWorksheet creates a workbook with a single worksheet.
         book = oExcel.Workbooks.Add(Excel.XlWBATemplate.xlWBATWorksheet)
         sheet = book.Worksheets(1)
-        If sheet Is Nothing Then msg.Alert("ERROR: worksheet == null", 1)
+        If sheet Is Nothing Then msg.Alert("ERROR: worksheet == null", typeMSG.Critical)
         Dim maxColumns As Short
         Dim maxRows As Integer
         sheet.Cells.Font.Name = "Times New Roman"

@@ -57,7 +57,7 @@ Public Class Obj
             iPos = oText.SelectionStart
             iLen = oText.SelectionLength
 
-            If oKey.KeyCode = 46 Then '' Tecla delete 
+            If oKey.KeyCode = Keys.Delete Then '' Tecla delete 
                 iLen = oText.SelectionLength
                 If iLen = 0 Then iLen = 1
                 For iX = iPos To iPos + iLen - 1
@@ -70,13 +70,13 @@ Public Class Obj
                 oText.SelectionStart = iPos
                 oKey.Handled = True
             Else
-                If iPos = 3 And oKey.KeyCode = 37 Then '' Ponerse al lado izquierdo de separador 
+                If iPos = 3 And oKey.KeyCode = Keys.Left Then '' Ponerse al lado izquierdo de separador 
                     oText.SelectionStart = 2
-                ElseIf iPos = 6 And oKey.KeyCode = 37 Then ''Ponerse al lado izquierdo de separador 
+                ElseIf iPos = 6 And oKey.KeyCode = Keys.Left Then ''Ponerse al lado izquierdo de separador 
                     oText.SelectionStart = 5
-                ElseIf iPos = 2 And oKey.KeyCode = 39 Then
+                ElseIf iPos = 2 And oKey.KeyCode = Keys.Right Then
                     oText.SelectionStart = 3
-                ElseIf iPos = 5 And oKey.KeyCode = 39 Then
+                ElseIf iPos = 5 And oKey.KeyCode = Keys.Right Then
                     oText.SelectionStart = 6
                 End If
             End If
@@ -98,7 +98,7 @@ Public Class Obj
             iPos = oText.TextBox.SelectionStart
             iLen = oText.TextBox.SelectionLength
 
-            If oKey.KeyCode = 46 Then '' Tecla delete 
+            If oKey.KeyCode = Keys.Delete Then '' Tecla delete 
                 iLen = oText.TextBox.SelectionLength
                 If iLen = 0 Then iLen = 1
                 For iX = iPos To iPos + iLen - 1
@@ -111,13 +111,13 @@ Public Class Obj
                 oText.TextBox.SelectionStart = iPos
                 oKey.Handled = True
             Else
-                If iPos = 3 And oKey.KeyCode = 37 Then '' Ponerse al lado izquierdo de separador 
+                If iPos = 3 And oKey.KeyCode = Keys.Left Then '' Ponerse al lado izquierdo de separador 
                     oText.TextBox.SelectionStart = 2
-                ElseIf iPos = 6 And oKey.KeyCode = 37 Then ''Ponerse al lado izquierdo de separador 
+                ElseIf iPos = 6 And oKey.KeyCode = Keys.Left Then ''Ponerse al lado izquierdo de separador 
                     oText.TextBox.SelectionStart = 5
-                ElseIf iPos = 2 And oKey.KeyCode = 39 Then
+                ElseIf iPos = 2 And oKey.KeyCode = Keys.Right Then
                     oText.TextBox.SelectionStart = 3
-                ElseIf iPos = 5 And oKey.KeyCode = 39 Then
+                ElseIf iPos = 5 And oKey.KeyCode = Keys.Right Then
                     oText.TextBox.SelectionStart = 6
                 End If
             End If
@@ -270,7 +270,7 @@ Public Class Obj
             End If
 
         Else
-            If Not (oKey.KeyChar = Chr(8) Or (oKey.KeyChar >= "0" And oKey.KeyChar <= "9")) Then ' backspace
+            If Not (oKey.KeyChar = ChrW(Keys.Back) Or (oKey.KeyChar >= "0" And oKey.KeyChar <= "9")) Then ' backspace
                 oKey.Handled = True
             End If
 
@@ -295,7 +295,7 @@ _ERROR:
         If (oII.ReadOnly = True) Or (oII.Enabled = False) Then Exit Sub
 
         oNtr = oKey.KeyCode
-        If (oNtr >= 48 And oNtr <= 57) Or (oNtr >= 96 And oNtr <= 105) Or (oNtr >= 65 And oNtr <= 90) Or (oNtr >= 96 And oNtr <= 105) Then
+        If (oNtr >= Keys.D0 And oNtr <= Keys.D9) Or (oNtr >= Keys.NumPad0 And oNtr <= Keys.NumPad9) Or (oNtr >= Keys.A And oNtr <= Keys.Z) Then
             cSql = "SELECT TOP 1 " & cId & " AS cId FROM " & cTable & " WHERE " & cKey & " ORDER BY " & cOrder
             Dim oDts As New DataSet
             sqlite.SQLRetrieve(toConn, cSql, "qrGetIdtemp", oDts)

@@ -185,7 +185,7 @@ Public Class ObjORA
                         Exit Sub
 
                     End If
-                    If Not (oKey.KeyChar = Microsoft.VisualBasic.Chr(8) Or (oKey.KeyChar >= "0" And oKey.KeyChar <= "9")) Then
+                    If Not (oKey.KeyChar = Microsoft.VisualBasic.ChrW(Keys.Back) Or (oKey.KeyChar >= "0" And oKey.KeyChar <= "9")) Then
                         oKey.Handled = True
                     End If
                 End If
@@ -205,7 +205,7 @@ Public Class ObjORA
             Exit Sub
         End If
         nKey = oKey.KeyCode
-        If ((nKey >= 48 And nKey <= 57) Or (nKey >= 96 And nKey <= 105) Or (nKey >= 65 And nKey <= 90) Or (nKey >= 96 And nKey <= 105)) Then
+        If ((nKey >= Keys.D0 And nKey <= Keys.D9) Or (nKey >= Keys.NumPad0 And nKey <= Keys.NumPad9) Or (nKey >= Keys.A And nKey <= Keys.Z)) Then
             Dim oDs As DataSet, cIdFound As Object, cSql As String, cSqlText As Object
             'Carrega valor para coluna "IDENTIFICADOR"
             cSqlText = "SELECT TOP 1 " & cId & " AS cId FROM " & cTable & " WHERE " & cKey & " ORDER BY " & cOrder

@@ -33,7 +33,7 @@ Public Class gridformtran
             System.Windows.Forms.SendKeys.Send("{Tab}")
             Return True
         End If
-        If msg.WParam.ToInt32 = 40 Or msg.WParam.ToInt32 = 38 Or msg.WParam.ToInt32 = 34 Or msg.WParam.ToInt32 = 33 Then 'down
+        If msg.WParam.ToInt32 = Keys.Down Or msg.WParam.ToInt32 = Keys.Up Or msg.WParam.ToInt32 = Keys.PageDown Or msg.WParam.ToInt32 = Keys.PageUp Then
             lastRow = Me.CurrentRowIndex
             With Me
                 ' Arrow and page keys become Tab once the edit commits. If EndEdit fails, the key

@@ -13,7 +13,7 @@ Public Class hotkeyORA
     Public Shared Function KeyCheck_F1() As Boolean
         Dim iVal As Integer
         Dim intReturn As Boolean
-        iVal = 112
+        iVal = Keys.F1
         ' The Integer result becomes a Boolean here, so any nonzero value counts as pressed.
         intReturn = GetAsyncKeyState(iVal)
         If intReturn Then
@@ -28,12 +28,11 @@ Public Class hotkeyORA
     Public Shared Function KeyCheck_Ctrl_A() As Boolean
         Dim intCtrl, iA As Integer
         Dim intCtrlKey, intA As Boolean
-        iA = 65
-        intCtrl = 17
+        iA = Keys.A
+        intCtrl = Keys.ControlKey
         If GetAsyncKeyState(intCtrl) Then
             intCtrlKey = True
         End If
-        ' 65 is the A key whatever the case; 97 would be numeric keypad 1.
         If GetAsyncKeyState(iA) Then
             intA = True
         End If
@@ -46,8 +45,8 @@ Public Class hotkeyORA
     Public Shared Function KeyCheck_Ctrl_F() As Boolean
         Dim intCtrl, i As Integer
         Dim intCtrlKey, intA As Boolean
-        i = 70
-        intCtrl = 17
+        i = Keys.F
+        intCtrl = Keys.ControlKey
         If GetAsyncKeyState(intCtrl) Then
             intCtrlKey = True
         End If

@@ -121,7 +121,7 @@ Public Class saveformVC
             Next m
         Catch ex As Exception
             ' A line that can't be written stops the save, and the user is told.
-            msg.Alert(ex.Message, 1)
+            msg.Alert(ex.Message, typeMSG.Critical)
         End Try
     End Sub
     Public Shared Sub SaveFormVoucher(ByVal frmVoucher As Form, ByVal strKeyField As String)

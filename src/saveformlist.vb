@@ -258,7 +258,7 @@ Public Class saveformlist
                 ' throws, the user sees an alert.
                 oDirDataview(iCurrRow).Delete()
             Catch
-                msg.Alert("Đã có phát sinh không xóa được", 1)
+                msg.Alert("Đã có phát sinh không xóa được", typeMSG.Critical)
             End Try
         End If
     End Sub
