@@ -206,10 +206,9 @@ Public Class ObjORA
         End If
         nKey = oKey.KeyCode
         If ((nKey >= Keys.D0 And nKey <= Keys.D9) Or (nKey >= Keys.NumPad0 And nKey <= Keys.NumPad9) Or (nKey >= Keys.A And nKey <= Keys.Z)) Then
-            Dim oDs As DataSet, cIdFound As Object, cSql As String, cSqlText As Object
+            Dim oDs As DataSet, cIdFound As Object, cSql As String
             'Carrega valor para coluna "IDENTIFICADOR"
-            cSqlText = "SELECT TOP 1 " & cId & " AS cId FROM " & cTable & " WHERE " & cKey & " ORDER BY " & cOrder
-            cSql = cSqlText
+            cSql = "SELECT TOP 1 " & cId & " AS cId FROM " & cTable & " WHERE " & cKey & " ORDER BY " & cOrder
             oDs = New DataSet
             Oracle.ORARetrieve(toConn, cSql, "qrGetIdtemp", oDs)
             If oDs.Tables("qrGetIdtemp").Rows.Count > 0 Then

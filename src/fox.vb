@@ -9,7 +9,7 @@ Public Class fox
         Dim nOccur As Integer = 0
         Dim i As Integer
         For i = 0 To cExpression.Length - 1
-            If cExpression.Chars(CInt(i)) = tcChar Then
+            If cExpression.Chars(i) = tcChar Then
                 nOccur = nOccur + 1
             End If
         Next
@@ -111,12 +111,12 @@ Public Class fox
         End If
 
         For i = 0 To cString.Length - 1
-            If cString.Chars(CInt(i)) = cDelimiter Then
+            If cString.Chars(i) = cDelimiter Then
                 Do
                     i = i + 1
                     If i >= nCharCount Then
                         Exit Do
-                    ElseIf cString.Chars(CInt(i)) <> cDelimiter Then
+                    ElseIf cString.Chars(i) <> cDelimiter Then
                         nWord = nWord + 1
                         Exit Do
                     End If

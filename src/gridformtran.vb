@@ -9,8 +9,7 @@ Public Class gridformtran
     Private Sub grdCurrentCellChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.CurrentCellChanged
         Try
             If Me.TableStyles(0).GridColumnStyles(Me.CurrentCell.ColumnNumber).GetType Is GetType(System.Windows.Forms.DataGridTextBoxColumn) Then
-                Dim myDataGridTextBoxColumn As New System.Windows.Forms.DataGridTextBoxColumn()
-                myDataGridTextBoxColumn = CType(Me.TableStyles(0).GridColumnStyles(Me.CurrentCell.ColumnNumber), System.Windows.Forms.DataGridTextBoxColumn)
+                Dim myDataGridTextBoxColumn As System.Windows.Forms.DataGridTextBoxColumn = CType(Me.TableStyles(0).GridColumnStyles(Me.CurrentCell.ColumnNumber), System.Windows.Forms.DataGridTextBoxColumn)
                 If myDataGridTextBoxColumn.TextBox.Enabled Then
 
                 Else

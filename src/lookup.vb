@@ -8,7 +8,7 @@ Public Class lookup
     Public Shared Function Lookup(ByVal sysConn As SQLiteConnection, ByVal cn As SQLiteConnection, ByVal cCode As String, ByVal cLookup As String, ByVal cKey As String, ByVal cKeyCheck As String) As DataRow
         Dim nDfOpr As Integer, nDfField As Integer
         Dim cField As String, cTable As String, cOrder As String, cKeyLP As String, cFields As String
-        Dim cHeaders As String, cFormat As String, cWidth As String, cTitle As String, cKeyCompare As String
+        Dim cHeaders As String, cFormat As String, cWidth As String, cTitle As String
         ' Quotes are doubled so the code can sit inside a SQL literal, and UPPER on both sides
         ' makes the match case-insensitive.
         Dim cFilter As String = "UPPER(Code) = '" & cCode.ToUpper.Trim.Replace("'", "''") & "'"
@@ -27,9 +27,8 @@ Public Class lookup
         cFields = Trim(sngLookup("Fields"))
         cHeaders = Trim(sngLookup("Headers"))
         cTitle = Trim(sngLookup("Title"))
-        cKeyCompare = cKeyCheck
         sngLookup = Nothing
-        Return (Lookup(cn, cLookup, cField, cTable, cOrder, cKeyLP, cKeyCompare, cFields, cHeaders, cFormat, cWidth, _
+        Return (Lookup(cn, cLookup, cField, cTable, cOrder, cKeyLP, cKeyCheck, cFields, cHeaders, cFormat, cWidth, _
              cTitle, nDfField, nDfOpr))
     End Function
     Public Shared Function Lookup(ByVal Cn As SQLiteConnection, ByVal cLookup As String, _

@@ -29,16 +29,14 @@ Public Class lookupORA
         cTable = Trim(toRow("cTable"))
         cOrder = Trim(toRow("cOrder"))
         cKeyLookup = Trim(toRow("cKey"))
-        Dim Exp() As String = New String() {"(", cKeyLookup, ") AND (", cKey, ")"}
-        cKeyLookup = String.Concat(Exp)
+        cKeyLookup = "(" + cKeyLookup + ") AND (" + cKey + ")"
         cFormat = Trim(toRow("Formats"))
         cWidth = Trim(toRow("Widths"))
         cFields = Trim(toRow("Fields"))
         cHeaders = Trim(toRow("Headers"))
         cTitle = Trim(toRow("Title"))
-        cKey = cKeyCheck
         toRow = Nothing
-        Return Lookup(toConn, toConnORA, cLookup, cField, cTable, cOrder, cKeyLookup, cKey, cFields, cHeaders, cFormat, cWidth, cTitle, nDfF, nDfO)
+        Return Lookup(toConn, toConnORA, cLookup, cField, cTable, cOrder, cKeyLookup, cKeyCheck, cFields, cHeaders, cFormat, cWidth, cTitle, nDfF, nDfO)
     End Function
     Public Shared Function Lookup(ByVal toConn As SQLiteConnection, toConnORA As OracleConnection, ByVal cLookup As String, ByVal cField As String, ByVal cTable As String, ByVal cOrder As String, _
                 ByVal cKey As String, ByVal cKeyCheck As String, ByVal cFields As String, ByVal cHeaders As String, _

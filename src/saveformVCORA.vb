@@ -216,7 +216,7 @@ Public Class searchkey
             Do While True
                 Try
                     i = i + 1
-                    If InStr(lcDatagrid.TableStyles(0).GridColumnStyles(i).GetType.ToString.ToLower, CType("DataGridTextBoxColumn".ToLower, System.String)) > 0 Then
+                    If InStr(lcDatagrid.TableStyles(0).GridColumnStyles(i).GetType.ToString.ToLower, "DataGridTextBoxColumn".ToLower) > 0 Then
                         Dim txtControl As System.Windows.Forms.DataGridTextBoxColumn
                         txtControl = lcDatagrid.TableStyles(0).GridColumnStyles(i)
                         AddHandler txtControl.TextBox.KeyPress, AddressOf Me.txtSearch_KeyPress
@@ -325,7 +325,7 @@ Public Class searchkeyORA
             Do While True
                 Try
                     i = i + 1
-                    If InStr(lcDatagrid.TableStyles(0).GridColumnStyles(i).GetType.ToString.ToLower, CType("DataGridTextBoxColumn".ToLower, System.String)) > 0 Then
+                    If InStr(lcDatagrid.TableStyles(0).GridColumnStyles(i).GetType.ToString.ToLower, "DataGridTextBoxColumn".ToLower) > 0 Then
                         Dim txtControl As System.Windows.Forms.DataGridTextBoxColumn
                         txtControl = lcDatagrid.TableStyles(0).GridColumnStyles(i)
                         AddHandler txtControl.TextBox.KeyPress, AddressOf Me.txtSearch_KeyPress

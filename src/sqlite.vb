@@ -42,11 +42,10 @@ Public Class sqlite
 
     Public Shared Function IsField(ByVal toRow As DataRow, ByVal cField As String)
         Dim eValue
-        Dim ex As Exception
         IsField = True
         Try
-            eValue = CType(toRow(cField), Object)
-        Catch ex
+            eValue = toRow(cField)
+        Catch
             IsField = False
         End Try
     End Function
@@ -59,13 +58,10 @@ Public Class sqlite
     End Function
 
     Public Shared Function ConvertVS2SQLType(ByVal eValue As Object, ByVal sType As String)
-        Dim xType
         If sType = "" Then
-            xType = eValue.GetType.ToString
-        Else
-            xType = sType
+            sType = eValue.GetType.ToString
         End If
-        Select Case xType
+        Select Case sType
             Case "System.Char", "System.String"
                 If IsDBNull(eValue) Then
                     Return "''"
