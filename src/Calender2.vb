@@ -122,14 +122,14 @@ Public Class Calender2
         End With
         With Calender.frmCald : .Width = 268 : .Height = 167 : End With
 
-        Dim iCube_ As Byte : Dim aValue As String
+        Dim iDay As Byte : Dim aValue As String
         aValue = "Hai, Ba, Tư, Năm, Sáu, Bảy, CN"
-        For iCube_ = 1 To 7
-            Calender.frmCald.Controls(GetControl(0, iCube_)).Font = New Font(tmpFont, 6.5, FontStyle.Regular)
-            Calender.frmCald.Controls(GetControl(0, iCube_)).Text = fox.GetWordNum(aValue, iCube_, ","c)
+        For iDay = 1 To 7
+            Calender.frmCald.Controls(GetControl(0, iDay)).Font = New Font(tmpFont, 6.5, FontStyle.Regular)
+            Calender.frmCald.Controls(GetControl(0, iDay)).Text = fox.GetWordNum(aValue, iDay, ","c)
             ' Header cells are disabled so they never reach butClick.
-            Calender.frmCald.Controls(GetControl(0, iCube_)).Enabled = False
-        Next iCube_
+            Calender.frmCald.Controls(GetControl(0, iDay)).Enabled = False
+        Next iDay
         frmRefresh()
     End Sub
     Public Shared Sub AddCalenderControl(ByVal txtAddCalender As ToolStripTextBox, ByVal nAlign As Byte)
@@ -158,33 +158,33 @@ Public Class Calender2
     End Sub
     'Thủ tục xử lý chính
     Private Shared Sub frmRefresh()
-        Dim t1st, t1stTrue, tEnd As Date, tD_ As Date, i1 As Integer
-        tD_ = Calender.dValue : t1st = tD_.AddDays(1 - Calender.dValue.Day)
+        Dim t1st, t1stTrue, tEnd As Date, tValue As Date, i1 As Integer
+        tValue = Calender.dValue : t1st = tValue.AddDays(1 - Calender.dValue.Day)
         ' Moves back to the Monday on or before the first of the month: Sunday gives 2 - 8 = -6
         ' days, Wednesday gives 2 - 4 = -2.
         t1stTrue = t1st.AddDays(2 - IIf(t1st.DayOfWeek = 0, 8, t1st.DayOfWeek + 1))
         tEnd = t1st.AddMonths(1).AddDays(-1)
         ' 42 cells cover rows 1–6; cells outside the month are blanked and disabled.
         For i1 = 1 To 42
-            Dim iCol As Integer, iRow As Integer, rMember As Control, nId As Integer
+            Dim iCol As Integer, iRow As Integer, oCell As Control, nId As Integer
             iCol = IIf(i1 Mod 7 = 0, 7, i1 Mod 7) : iRow = Int((i1 - 1) / 7) + 1 : nId = GetControl(iRow, iCol)
-            rMember = Calender.frmCald.Controls(nId)
+            oCell = Calender.frmCald.Controls(nId)
             If t1st <= t1stTrue.AddDays(i1 - 1) And t1stTrue.AddDays(i1 - 1) <= tEnd Then
                 Dim dd As Date : dd = t1stTrue.AddDays(i1 - 1)
                 Calender.frmCald.Controls(nId).Text = Trim(Str(dd.Day))
                 ' The current value is shown bold and gets tab index 0.
-                If t1stTrue.AddDays(i1 - 1) = tD_ Then
-                    rMember.TabIndex = 0 : rMember.Font = New Font(rMember.Font.Name, 8, FontStyle.Bold)
+                If t1stTrue.AddDays(i1 - 1) = tValue Then
+                    oCell.TabIndex = 0 : oCell.Font = New Font(oCell.Font.Name, 8, FontStyle.Bold)
                 Else
-                    rMember.Font = New Font(rMember.Font.Name, 8, FontStyle.Regular)
+                    oCell.Font = New Font(oCell.Font.Name, 8, FontStyle.Regular)
                 End If
                 Calender.frmCald.Controls(nId).Enabled = True
             Else
-                rMember.Text = "" : rMember.Enabled = False
+                oCell.Text = "" : oCell.Enabled = False
             End If
-            rMember = Nothing
+            oCell = Nothing
         Next i1
-        Calender.frmCald.Controls(53).Text = Trim(Str(tD_.Month)) + " - " + Trim(Str(tD_.Year))
+        Calender.frmCald.Controls(53).Text = Trim(Str(tValue.Month)) + " - " + Trim(Str(tValue.Year))
     End Sub
     Private Shared Function GetControl(ByVal nRow As Integer, ByVal nCol As Integer)
         ' Row 0 is the header row, e.g. row 1, column 1 gives index 7.

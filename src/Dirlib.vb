@@ -81,16 +81,16 @@ Public Class Dirlib
         End Sub
         Public Shared Function isExists(ByVal cn As SQLiteConnection, ByVal cCode As String, ByVal cField As String, ByVal cTables As String) As Boolean
             ' Cần cung cấp nhiều bảng kiểm tra
-            Dim cnt As String, n As Integer
+            Dim cName As String, n As Integer
             Dim dsexiste As New DataSet
             Dim cQuery As String
 
             isExists = False
             For n = 1 To GetWordCount(cTables, ",")
-                cnt = GetWordNum(cTables, n, ",")
-                cQuery = "SELECT EXISTS (SELECT * FROM " & cnt & " WHERE " & cField & " = '" & Replace(cCode, "'", "''") & "') AS lEx"
-                SQLRetrieve(cn, cQuery, cnt, dsexiste)
-                If dsexiste.Tables(cnt).Rows(0).Item("lEx") = 1 Then
+                cName = GetWordNum(cTables, n, ",")
+                cQuery = "SELECT EXISTS (SELECT * FROM " & cName & " WHERE " & cField & " = '" & Replace(cCode, "'", "''") & "') AS lEx"
+                SQLRetrieve(cn, cQuery, cName, dsexiste)
+                If dsexiste.Tables(cName).Rows(0).Item("lEx") = 1 Then
                     isExists = True
                     GoTo ExitProc
                 End If
@@ -271,16 +271,16 @@ ExitProc:
         End Sub
         Public Shared Function isExists(ByVal cn As SQLiteConnection, ByVal cCode As String, ByVal cField As String, ByVal cTables As String) As Boolean
             ' Cần cung cấp nhiều bảng kiểm tra
-            Dim cnt As String, n As Integer
+            Dim cName As String, n As Integer
             Dim dsexiste As New DataSet
             Dim cQuery As String
 
             isExists = False
             For n = 1 To GetWordCount(cTables, ",")
-                cnt = GetWordNum(cTables, n, ",")
-                cQuery = "SELECT EXISTS (SELECT * FROM " & cnt & " WHERE " & cField & " = '" & Replace(cCode, "'", "''") & "') AS lEx"
-                SQLRetrieve(cn, cQuery, cnt, dsexiste)
-                If dsexiste.Tables(cnt).Rows(0).Item("lEx") = 1 Then
+                cName = GetWordNum(cTables, n, ",")
+                cQuery = "SELECT EXISTS (SELECT * FROM " & cName & " WHERE " & cField & " = '" & Replace(cCode, "'", "''") & "') AS lEx"
+                SQLRetrieve(cn, cQuery, cName, dsexiste)
+                If dsexiste.Tables(cName).Rows(0).Item("lEx") = 1 Then
                     isExists = True
                     GoTo ExitProc
                 End If

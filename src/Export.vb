@@ -91,7 +91,7 @@ Public Class Export
         Dim book As Excel.Workbook
         Dim sheet As Excel.Worksheet
         Dim oRng As Object
-        Dim o_vos As Object
+        Dim oColumns As Object
         Dim iTmp As Short
         Dim iRows As Integer
 
@@ -167,8 +167,8 @@ Public Class Export
         Catch
         End Try
         ' The range runs one column past the data: 3 fields give A:D.
-        o_vos = sheet.Columns(cFirstCol & ":" & Convert.ToChar(Convert.ToInt16(cFirstCol) + maxColumns))
-        o_vos.autoFit()
+        oColumns = sheet.Columns(cFirstCol & ":" & Convert.ToChar(Convert.ToInt16(cFirstCol) + maxColumns))
+        oColumns.autoFit()
         Try
             ' The workbook is marked unsaved, so Excel asks before it closes. Only this reference
             ' is dropped, and Excel stays open for the user.

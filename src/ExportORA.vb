@@ -229,8 +229,8 @@ Public Class ExportORA
         End Try
 
         ' The range reaches one column past the last field. With 3 fields it is "A:D".
-        Dim acol As Object = oSheet.Columns(cFirstCol + ":" + Convert.ToChar(Convert.ToInt16(cFirstCol) + cols), Missing.Value)
-        acol.autoFit()
+        Dim oColumns As Object = oSheet.Columns(cFirstCol + ":" + Convert.ToChar(Convert.ToInt16(cFirstCol) + cols), Missing.Value)
+        oColumns.autoFit()
 
         Try
             ' Marking the book unsaved makes Excel ask before discarding it. Dropping the

@@ -289,25 +289,25 @@ _ERROR:
 
     Public Shared Sub IObject(ByVal oKey As System.Windows.Forms.KeyEventArgs, ByVal toConn As System.Data.SQLite.SQLiteConnection, ByVal oII As TextBox, ByVal cId As String, ByVal cTable As String, ByVal cKey As String, ByVal cOrder As String)
 
-        Dim oNtr As Object
+        Dim nKey As Object
         Dim cSql As String
 
         If (oII.ReadOnly = True) Or (oII.Enabled = False) Then Exit Sub
 
-        oNtr = oKey.KeyCode
-        If (oNtr >= Keys.D0 And oNtr <= Keys.D9) Or (oNtr >= Keys.NumPad0 And oNtr <= Keys.NumPad9) Or (oNtr >= Keys.A And oNtr <= Keys.Z) Then
+        nKey = oKey.KeyCode
+        If (nKey >= Keys.D0 And nKey <= Keys.D9) Or (nKey >= Keys.NumPad0 And nKey <= Keys.NumPad9) Or (nKey >= Keys.A And nKey <= Keys.Z) Then
             cSql = "SELECT TOP 1 " & cId & " AS cId FROM " & cTable & " WHERE " & cKey & " ORDER BY " & cOrder
             Dim oDts As New DataSet
             sqlite.SQLRetrieve(toConn, cSql, "qrGetIdtemp", oDts)
             If oDts.Tables("qrGetIdtemp").Rows.Count > 0 Then
-                Dim [cObj] As Object = Trim(oDts.Tables("qrGetIdtemp").Rows(0).Item("cId"))
-                Dim nLenTxt As Object
-                If Len([cObj]) > Len(Trim(oII.Text)) Then
-                    If Left([cObj], Len(Trim(oII.Text))) = Trim(oII.Text) And Not oII.Text = "" Then
-                        nLenTxt = RTrim(oII.Text) : oII.Text = [cObj] : oII.Refresh()
-                        If oII.SelectionStart < Len(nLenTxt) Then
-                            oII.SelectionStart = Len(nLenTxt)
-                            oII.SelectionLength = Len(RTrim([cObj])) - Len(nLenTxt)
+                Dim cIdFound As Object = Trim(oDts.Tables("qrGetIdtemp").Rows(0).Item("cId"))
+                Dim cTyped As Object
+                If Len(cIdFound) > Len(Trim(oII.Text)) Then
+                    If Left(cIdFound, Len(Trim(oII.Text))) = Trim(oII.Text) And Not oII.Text = "" Then
+                        cTyped = RTrim(oII.Text) : oII.Text = cIdFound : oII.Refresh()
+                        If oII.SelectionStart < Len(cTyped) Then
+                            oII.SelectionStart = Len(cTyped)
+                            oII.SelectionLength = Len(RTrim(cIdFound)) - Len(cTyped)
                         End If
                     End If
                 End If

@@ -89,12 +89,12 @@ Public Class ObjORA
         If oText.ReadOnly Or Not oText.Enabled Then
             Exit Sub
         End If
-        Dim errHitos As String
+        Dim cValor As String
 
         Dim Beg As Byte
         Dim Len As Byte
 
-        errHitos = Trim(oText.Text)
+        cValor = Trim(oText.Text)
 
         If oText.SelectionStart < 0 Then
             oText.SelectionStart = 0
@@ -102,9 +102,9 @@ Public Class ObjORA
         'Se existe somente um dígito no formato passado como parâmetro ou no texto
         'do campo então exibe o texto formatado e posiciona o cursor antes do decimal
         'e retorna, assim obterá formanto desejado, ex: 0.00 ou ZZ.ZZZ.
-        If Microsoft.VisualBasic.Len(errHitos) = 1 And InStr(cFormat, ".") > 0 Then
+        If Microsoft.VisualBasic.Len(cValor) = 1 And InStr(cFormat, ".") > 0 Then
             Try
-                oText.Text = Trim(Format(Val(errHitos), cFormat))
+                oText.Text = Trim(Format(Val(cValor), cFormat))
                 oText.SelectionStart = InStr(oText.Text, ".") - 1
 
             Catch
@@ -140,7 +140,7 @@ Public Class ObjORA
     End Sub
 
     Public Shared Sub txtNumericKeyPress(ByVal oKey As System.Windows.Forms.KeyPressEventArgs, ByRef oText As TextBox, ByVal cFormat As String)
-        Dim cIndexOfText As String
+        Dim cValor As String
         Dim Len As Integer
         Dim Beg As Byte
         Dim oTmp As String
@@ -155,9 +155,9 @@ Public Class ObjORA
                     If Len > 0 Then
                         Len = Len - 1
                     End If
-                    cIndexOfText = oText.Text
-                    cIndexOfText = Microsoft.VisualBasic.Left(cIndexOfText, Beg) & oKey.KeyChar & Microsoft.VisualBasic.Right(cIndexOfText, Microsoft.VisualBasic.Len(cIndexOfText) - Beg - 1 - Len)
-                    oText.Text = cIndexOfText
+                    cValor = oText.Text
+                    cValor = Microsoft.VisualBasic.Left(cValor, Beg) & oKey.KeyChar & Microsoft.VisualBasic.Right(cValor, Microsoft.VisualBasic.Len(cValor) - Beg - 1 - Len)
+                    oText.Text = cValor
                     oText.SelectionStart = Beg + 1
                 End If
                 oKey.Handled = True
@@ -214,13 +214,13 @@ Public Class ObjORA
             If oDs.Tables("qrGetIdtemp").Rows.Count > 0 Then
                 cIdFound = Trim(oDs.Tables("qrGetIdtemp").Rows(0).Item("cId"))
                 If (Len(cIdFound) > Len(Trim(oII.Text))) And Microsoft.VisualBasic.Left(cIdFound, Len(Trim(oII.Text))) = Trim(oII.Text) And Not (oII.Text = "") Then
-                    Dim nPos As Object
-                    nPos = RTrim(oII.Text)
+                    Dim cTyped As Object
+                    cTyped = RTrim(oII.Text)
                     oII.Text = cIdFound
                     oII.Refresh()
-                    If oII.SelectionStart < Len(nPos) Then
-                        oII.SelectionStart = Len(nPos)
-                        oII.SelectionLength = Len(RTrim(cIdFound)) - Len(nPos)
+                    If oII.SelectionStart < Len(cTyped) Then
+                        oII.SelectionStart = Len(cTyped)
+                        oII.SelectionLength = Len(RTrim(cIdFound)) - Len(cTyped)
                     End If
                 End If
                 oDs = Nothing

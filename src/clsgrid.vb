@@ -22,7 +22,7 @@ Public Class clsgrid
     Public cFieldKey As String
     Public dvGrid As DataView
     '============================================================================
-    Private Sub MoveRow2(ByVal nfromRow As Integer, ByVal ntoRow As Integer)
+    Private Sub MoveRow(ByVal nfromRow As Integer, ByVal ntoRow As Integer)
         Try
 
             If Me.ReadOnly = True Then Exit Sub
@@ -65,11 +65,11 @@ Public Class clsgrid
             If isMouseDown Then
                 RefreshLine(oldHorizontal)
                 ' The row lands just below the hovered row. Row 5 dropped on row 2 goes to 3, and
-                ' row 2 dropped on row 5 goes to 5. Below the last row (-1) MoveRow2 moves nothing.
+                ' row 2 dropped on row 5 goes to 5. Below the last row (-1) MoveRow moves nothing.
                 If (Me.ncurRow < Me.nRow And Me.ncurRow >= 0) Then
-                    MoveRow2(Me.nRow, Me.ncurRow + 1)
+                    MoveRow(Me.nRow, Me.ncurRow + 1)
                 Else
-                    MoveRow2(Me.nRow, Me.ncurRow)
+                    MoveRow(Me.nRow, Me.ncurRow)
                 End If
 
             End If

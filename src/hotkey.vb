@@ -43,17 +43,17 @@ Public Class hotkey
         End If
     End Function
     Public Shared Function KeyCheck_Ctrl_F() As Boolean
-        Dim intCtrl, i As Integer
-        Dim intCtrlKey, intA As Boolean
-        i = Keys.F
+        Dim intCtrl, iKeyF As Integer
+        Dim intCtrlKey, intF As Boolean
+        iKeyF = Keys.F
         intCtrl = Keys.ControlKey
         If GetAsyncKeyState(intCtrl) Then
             intCtrlKey = True
         End If
-        If GetAsyncKeyState(i) Then
-            intA = True
+        If GetAsyncKeyState(iKeyF) Then
+            intF = True
         End If
-        If (intCtrlKey And intA) Then
+        If (intCtrlKey And intF) Then
             KeyCheck_Ctrl_F = True
         Else
             KeyCheck_Ctrl_F = False

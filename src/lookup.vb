@@ -12,22 +12,22 @@ Public Class lookup
         ' Quotes are doubled so the code can sit inside a SQL literal, and UPPER on both sides
         ' makes the match case-insensitive.
         Dim cFilter As String = "UPPER(Code) = '" & cCode.ToUpper.Trim.Replace("'", "''") & "'"
-        Dim sngLookup As DataRow = sqlite.GetRow(sysConn, "tblLookup", cFilter)
-        nDfField = CInt(sngLookup("nfielddf"))
-        nDfOpr = CInt(sngLookup("noprdf"))
-        cField = Trim(sngLookup("cField"))
-        cTable = Trim(sngLookup("cTable"))
-        cOrder = Trim(sngLookup("cOrder"))
-        cKeyLP = Trim(sngLookup("cKey"))
+        Dim toRow As DataRow = sqlite.GetRow(sysConn, "tblLookup", cFilter)
+        nDfField = CInt(toRow("nfielddf"))
+        nDfOpr = CInt(toRow("noprdf"))
+        cField = Trim(toRow("cField"))
+        cTable = Trim(toRow("cTable"))
+        cOrder = Trim(toRow("cOrder"))
+        cKeyLP = Trim(toRow("cKey"))
         ' Each part is wrapped in parentheses so an OR inside either condition cannot change
         ' how the AND binds.
         cKeyLP = "(" & cKeyLP & ") AND (" & cKey & ")"
-        cFormat = Trim(sngLookup("Formats"))
-        cWidth = Trim(sngLookup("Widths"))
-        cFields = Trim(sngLookup("Fields"))
-        cHeaders = Trim(sngLookup("Headers"))
-        cTitle = Trim(sngLookup("Title"))
-        sngLookup = Nothing
+        cFormat = Trim(toRow("Formats"))
+        cWidth = Trim(toRow("Widths"))
+        cFields = Trim(toRow("Fields"))
+        cHeaders = Trim(toRow("Headers"))
+        cTitle = Trim(toRow("Title"))
+        toRow = Nothing
         Return (Lookup(cn, cLookup, cField, cTable, cOrder, cKeyLP, cKeyCheck, cFields, cHeaders, cFormat, cWidth, _
              cTitle, nDfField, nDfOpr))
     End Function

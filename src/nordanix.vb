@@ -94,21 +94,21 @@ Public Class Oracle
 	End Function
 
 	Public Shared Function ConvertQMC2ORA(ByVal cORAValue)
-		Dim s As Integer, ch As Integer, Old As Integer
-		Dim tcString As String = ""
+		Dim i As Integer, nLoc As Integer, nLast As Integer
+		Dim cOut As String = ""
 		If InStr(cORAValue, "'") <= 0 Then
 			Return " '" + Convert.ToString(cORAValue) + "'"
 		End If
 
-		tcString = ""
-		Old = 0
+		cOut = ""
+		nLast = 0
 
-		For s = 1 To fox.Occurs("'"c, cORAValue)
-			ch = fox.At("'", cORAValue, s)
-			tcString = tcString & "'" & Mid(cORAValue, Old + 1, ch - Old - 1) + "' || CHR(39) || "
-			Old = ch
+		For i = 1 To fox.Occurs("'"c, cORAValue)
+			nLoc = fox.At("'", cORAValue, i)
+			cOut = cOut & "'" & Mid(cORAValue, nLast + 1, nLoc - nLast - 1) + "' || CHR(39) || "
+			nLast = nLoc
 		Next
-		Return tcString & " '" & Mid(cORAValue, ch + 1) & "'"
+		Return cOut & " '" & Mid(cORAValue, nLoc + 1) & "'"
 
 	End Function
 

@@ -58,15 +58,15 @@ Public Class saveformVC
 
             oVoucherDatarowView = oVoucherDataview.Item(iCurrRow)
 
-            Dim mrow As Integer
+            Dim i As Integer
             ' Builds the old key from each comma-separated key field, converted to a SQL literal
             ' and joined by ", ". A single key gives one value.
             Dim strcode As String = fox.GetWordNum(saveformVC.cFieldKey, 1, ","c)
             saveformVC.strOldCode = sqlite.ConvertVS2SQLType(oVoucherDatarowView.Item(strcode), "")
-            For mrow = 2 To fox.GetWordCount(saveformVC.cFieldKey, ","c)
-                strcode = Trim(fox.GetWordNum(saveformVC.cFieldKey, mrow, ","c))
+            For i = 2 To fox.GetWordCount(saveformVC.cFieldKey, ","c)
+                strcode = Trim(fox.GetWordNum(saveformVC.cFieldKey, i, ","c))
                 saveformVC.strOldCode = saveformVC.strOldCode & ", " & sqlite.ConvertVS2SQLType(oVoucherDatarowView.Item(strcode), "")
-            Next mrow
+            Next i
         Else
             oVoucherDatarowView = Nothing
             saveformVC.strOldCode = ""
@@ -225,23 +225,22 @@ Public Class saveformVC
                             Dim lostrvalue As String
                             Dim mCBO As ComboBox = ctrl
                             lostrvalue = If(mCBO.SelectedValue, "").ToString.Trim
-                            Dim oA1 As Object
-                            oA1 = Microsoft.VisualBasic.Right(ctrl.Name, ctrl.Name.Length - 3)
+                            cCode = Microsoft.VisualBasic.Right(ctrl.Name, ctrl.Name.Length - 3)
                             strKey = Mid(ctrl.Tag, 2, 1)
                             If strKey = "C" Then
-                                drVoucher.Item(oA1) = lostrvalue
+                                drVoucher.Item(cCode) = lostrvalue
                             ElseIf strKey = "T" Then
-                                drVoucher.Item(oA1) = lostrvalue
+                                drVoucher.Item(cCode) = lostrvalue
                             ElseIf strKey = "N" Then
-                                drVoucher.Item(oA1) = Val(Replace(lostrvalue, " ", ""))
+                                drVoucher.Item(cCode) = Val(Replace(lostrvalue, " ", ""))
                             ElseIf strKey = "D" Then
                                 If lostrvalue = fox.GetEmptyDate Then
-                                    drVoucher.Item(oA1) = DBNull.Value
+                                    drVoucher.Item(cCode) = DBNull.Value
                                 Else
-                                    drVoucher.Item(oA1) = CDate(Replace(lostrvalue, " ", ""))
+                                    drVoucher.Item(cCode) = CDate(Replace(lostrvalue, " ", ""))
                                 End If
                             Else
-                                drVoucher.Item(oA1) = lostrvalue
+                                drVoucher.Item(cCode) = lostrvalue
                             End If
                         End If
                     End If
@@ -265,12 +264,12 @@ Public Class saveformVC
                     ' "1=1" lets every key term start with " AND ". Each key field adds "field =
                     ' literal" from the old key, so a record whose key was edited is still found.
                     Dim cWhere As String = "1=1"
-                    Dim mrow As Integer
+                    Dim i As Integer
                     Dim ofield As String
-                    For mrow = 1 To fox.GetWordCount(cFieldKey, ","c)
-                        ofield = Trim(fox.GetWordNum(cFieldKey, mrow, ","c))
-                        cWhere = cWhere & " AND " & ofield & " = " & Trim(fox.GetWordNum(strOldCode, mrow, ","c))
-                    Next mrow
+                    For i = 1 To fox.GetWordCount(cFieldKey, ","c)
+                        ofield = Trim(fox.GetWordNum(cFieldKey, i, ","c))
+                        cWhere = cWhere & " AND " & ofield & " = " & Trim(fox.GetWordNum(strOldCode, i, ","c))
+                    Next i
                     If Len(cBaseTableVoucher.Trim) = 0 Then
                         sqlite.SQLUpdate(appConn, cTableVoucher, mdr, cWhere)
                     Else

@@ -74,17 +74,17 @@ Public Class saveformVCORA
             End With
             oDirDatarowView = odirDataview.Item(iCurrRow)
             With odirDataview.Item(iCurrRow)
-                Dim fDRV As Object, cField As Object, nType As String
+                Dim cField As Object, nType As String
                 For Each VControl In frmDir.Controls
                     If InStr(VControl.Tag, "FL") > 0 Then
                         VCkb = VControl
                         ' The column name is the control name minus its first three characters,
                         ' e.g. "chkActive" writes column "Active".
-                        fDRV = Microsoft.VisualBasic.Right(VControl.Name, VControl.Name.Length - 3)
+                        cField = Microsoft.VisualBasic.Right(VControl.Name, VControl.Name.Length - 3)
                         If VCkb.Checked = True Then
-                            .Item(fDRV) = 1
+                            .Item(cField) = 1
                         Else
-                            .Item(fDRV) = 0
+                            .Item(cField) = 0
                         End If
                     ElseIf Left(VControl.Tag, 1) = "F" Then
                         ' FL tags also start with F, but check boxes took the branch above; the

@@ -110,15 +110,15 @@ Public Class sql
         If InStr(CType(cSQLValue, String), "'") <= 0 Then
             Return " N'" & Convert.ToString(cSQLValue) & "'"
         Else
-            Dim xyz, nLoc, nLast
+            Dim i, nLoc, nLast
 
             Dim cOut As Object = ""
             nLast = 0
-            For xyz = 1 To fox.Occurs("'"c, CType(cSQLValue, String))
-                nLoc = fox.At("'", CType(cSQLValue, String), xyz)
+            For i = 1 To fox.Occurs("'"c, CType(cSQLValue, String))
+                nLoc = fox.At("'", CType(cSQLValue, String), i)
                 cOut += "N'" & Mid(cSQLValue, nLast + 1, nLoc - nLast - 1) & "' + CHAR(39)+ "
                 nLast = nLoc
-            Next xyz
+            Next i
             Return cOut & " N'" & Mid(cSQLValue, nLoc + 1) & "'"
         End If
     End Function

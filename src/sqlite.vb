@@ -109,19 +109,19 @@ Public Class sqlite
 
 
     Public Shared Function ConvertQMC2SQL(ByVal cSQLValue)
-        Dim j
-        Dim s1 As Object = "", Item, s2
+        Dim i
+        Dim nLoc As Object = "", nLast, cOut
         If InStr(cSQLValue, "'") <= 0 Then
             Return " '" & Convert.ToString(cSQLValue) & "'"
         End If
-        s2 = ""
-        Item = 0
-        For j = 1 To fox.Occurs("'"c, cSQLValue)
-            s1 = fox.At("'", cSQLValue, j)
-            s2 = s2 & "'" & Mid(cSQLValue, Item + 1, s1 - Item - 1) & "' || CHAR(39) || "
-            Item = s1
+        cOut = ""
+        nLast = 0
+        For i = 1 To fox.Occurs("'"c, cSQLValue)
+            nLoc = fox.At("'", cSQLValue, i)
+            cOut = cOut & "'" & Mid(cSQLValue, nLast + 1, nLoc - nLast - 1) & "' || CHAR(39) || "
+            nLast = nLoc
         Next
-        Return s2 & " '" & Mid(cSQLValue, s1 + 1) & "'"
+        Return cOut & " '" & Mid(cSQLValue, nLoc + 1) & "'"
     End Function
 
     Public Shared Function SQLDelete(ByRef toConn As SQLiteConnection, _
